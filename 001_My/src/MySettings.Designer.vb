@@ -102,5 +102,32 @@ Namespace My
                 Return CType(Me("MIRATIX_DATA_ZALRALIXConnectionString3"),String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("UseDevelopmentStorage=true")>  _
+        Public ReadOnly Property StorageConnectionString() As String
+            Get
+                Return CType(Me("StorageConnectionString"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api-cpe.sunat.gob.pe")>  _
+        Public ReadOnly Property UrlApiSunatGRE() As String
+            Get
+                Return CType(Me("UrlApiSunatGRE"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://gre-test.nubefact.com")>  _
+        Public ReadOnly Property UrlApiNubefactGRE() As String
+            Get
+                Return CType(Me("UrlApiNubefactGRE"),String)
+            End Get
+        End Property
     End Class
 End Namespace

@@ -1281,7 +1281,7 @@ Public Class GuiaRemisionDAO
         ' Elements are matched by their full prefixed name, so a response that uses a prefix other
         ' than "cbc" matches nothing and leaves all three values empty. The file is read from
         ' RutaRespuestaSunatXML, so SaveRutaArchivoCdrXML must have stored that path first.
-        Dim reader As New Xml.XmlTextReader(GuiaRemisionBE.RutaRespuestaSunatXML)
+        Dim reader As New XmlTextReader(GuiaRemisionBE.RutaRespuestaSunatXML)
         ' No external resources or entities are fetched while the response is read.
         reader.XmlResolver = Nothing
 
@@ -1566,9 +1566,8 @@ Public Class GuiaRemisionDAO
         End Using
 
         Dim tokenid As String = EmisorBE.TokenId
-        ' This base address is also hard-coded in the status URL in GetStatusGRE. Both must change
-        ' together.
-        Dim clientid As String = "https://api-cpe.sunat.gob.pe"
+        ' The base address is the UrlApiSunatGRE setting, which GetStatusGRE uses as well.
+        Dim clientid As String = ConexionDAO.GetUrlApiSunatGRE()
 
         Dim obj As New With {
             .archivo = New With {
@@ -1628,7 +1627,7 @@ Public Class GuiaRemisionDAO
             Dim client As HttpClient = New HttpClient()
 
             ' The ticket comes from GetByID. With no stored ticket, the URL ends in "/envios/".
-            Dim request = New HttpRequestMessage(HttpMethod.[Get], String.Format("https://api-cpe.sunat.gob.pe/v1/contribuyente/gem/comprobantes/envios/{0}", GRBE.NroTicket))
+            Dim request = New HttpRequestMessage(HttpMethod.[Get], String.Format("{0}/v1/contribuyente/gem/comprobantes/envios/{1}", ConexionDAO.GetUrlApiSunatGRE(), GRBE.NroTicket))
 
             request.Headers.Add("Authorization", String.Format("Bearer {0}", EmisorBE.TokenId))
 

@@ -1563,7 +1563,7 @@ Public Class GuiaTransportistaDAO
 
         ' TokenId is sent as a bearer token exactly as stored.
         Dim Authorizacion As String = EmisorBE.TokenId
-        Dim urlSunat As String = "https://api-cpe.sunat.gob.pe"
+        Dim urlSunat As String = ConexionDAO.GetUrlApiSunatGRE()
         Dim model = New With {
             .archivo = New With {
                 .nomArchivo = String.Format("{0}.zip", nombreArchivoZip),
@@ -1649,7 +1649,7 @@ Public Class GuiaTransportistaDAO
             Dim client As New Net.Http.HttpClient()
             ' The ticket comes from the stored record. An empty NroTicket produces a request
             ' ending in "envios/".
-            Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, String.Format("https://api-cpe.sunat.gob.pe/v1/contribuyente/gem/comprobantes/envios/{0}", GuiaTransportistaBE.NroTicket))
+            Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, String.Format("{0}/v1/contribuyente/gem/comprobantes/envios/{1}", ConexionDAO.GetUrlApiSunatGRE(), GuiaTransportistaBE.NroTicket))
 
             request.Headers.Add("Authorization", String.Format("Bearer {0}", EmisorBE.TokenId))
 

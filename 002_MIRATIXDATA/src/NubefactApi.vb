@@ -18,7 +18,7 @@ Public Class NubefactApi
     Private Const password As String = "YOUR_SOL_PASSWORD"
     Private Const granType As String = "password"
 
-    Dim apiTokenUrl As String = "https://gre-test.nubefact.com"
+    Dim apiTokenUrl As String = ConexionDAO.GetUrlApiNubefactGRE()
     ''' <summary>
     ''' Any exception is swallowed, so callers get a TokenResult whose access_token may be empty and
     ''' must check it.
@@ -78,7 +78,7 @@ Public Class NubefactApi
         End Using
 
         Dim token As String = tokenResult.access_token
-        Dim apiUrl As String = "https://gre-test.nubefact.com"
+        Dim apiUrl As String = ConexionDAO.GetUrlApiNubefactGRE()
         Dim request = New With {
             .archivo = New With {
                 .nomArchivo = String.Format("{0}.zip", xmlName),
@@ -169,7 +169,7 @@ Public Class NubefactApi
         Dim token As String = tokenResult.access_token
         Try
             Dim requestAccess = New HttpClient
-            Dim requestMessage = New HttpRequestMessage(HttpMethod.[Get], $"https://gre-test.nubefact.com/v1/contribuyente/gem/comprobantes/envios/{nc.NroTicket}")
+            Dim requestMessage = New HttpRequestMessage(HttpMethod.[Get], $"{ConexionDAO.GetUrlApiNubefactGRE()}/v1/contribuyente/gem/comprobantes/envios/{nc.NroTicket}")
 
             requestMessage.Headers.Add("Authorization", $"Bearer {token}")
             ' Blocks on .Result, so this call waits synchronously for the HTTP reply.
