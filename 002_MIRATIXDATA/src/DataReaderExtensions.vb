@@ -20,9 +20,9 @@ Namespace Global.MIRATIX.FRAMEWORK
         ''' The column's date, or Nothing (no date) when it is NULL.
         ''' </summary>
         <Extension()>
-        Public Function ReadNullAsEmptyDate(ByVal reader As IDataReader, ByVal columna As String) As Object
+        Public Function ReadNullAsEmptyDate(ByVal reader As IDataReader, ByVal columna As String) As Date?
             Dim valor = reader(columna)
-            Return If(IsDBNull(valor), Nothing, CDate(valor))
+            Return If(IsDBNull(valor), New Date?(), CDate(valor))
         End Function
 
         ''' <summary>

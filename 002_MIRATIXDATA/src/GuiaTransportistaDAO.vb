@@ -102,8 +102,8 @@ Public Class GuiaTransportistaDAO
         cmComando.Connection = cnBD
         cmComando.CommandType = CommandType.StoredProcedure
         cmComando.CommandText = "miratix_guia_transportista_get_id"
-        ' The parameter name must match the procedure's declaration exactly as spelled here.
-        cmComando.Parameters.Add("@IdGuiaTransportita", SqlDbType.Int).Value = idGuiaTransportista
+        ' The parameter name is the one every miratix_guia_transportista procedure declares.
+        cmComando.Parameters.Add("@IdGuiaTransportista", SqlDbType.Int).Value = idGuiaTransportista
 
         Try
             cnBD.Open()
@@ -380,7 +380,7 @@ Public Class GuiaTransportistaDAO
         objEscritor.WriteEndElement()
         '<cbc:Note>
 
-        If GuiaTransportistaBE.Observacion <> String.Empty Or IsDBNull(GuiaTransportistaBE.Observacion) Then
+        If GuiaTransportistaBE.ObsGuiaTransportista <> String.Empty Or IsDBNull(GuiaTransportistaBE.ObsGuiaTransportista) Then
             objEscritor.WriteComment("OBSERVACION")
             'OBSERVACION
             objEscritor.WriteElementString("cbc:Note", GuiaTransportistaBE.ObsGuiaTransportista)

@@ -1,0 +1,83 @@
+Imports System.Configuration
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Security.Cryptography.Xml
+Imports System.Xml
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Base of the tests that run against the local servers (servers.sh): each test starts from the
+''' seed, with the emitter's certificate and the system folder pointed at this run's files.
+''' </summary>
+Public MustInherit Class ConServidores
+
+    Protected Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
+    Protected ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), "miratix-tests", Guid.NewGuid().ToString("N"))
+
+    ''' <summary>
+    ''' Under the test host Mono's settings provider looks for the settings beside the entry
+    ''' assembly, which a test domain lacks; this hands it the values of the tests' App.config.
+    ''' </summary>
+    Shared Sub New()
+        Dim ajustes = CType(Type.GetType("My.MySettings, App").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
+        For Each ajuste As SettingElement In CType(ConfigurationManager.GetSection("applicationSettings/My.MySettings"), ClientSettingsSection).Settings
+            ajustes(ajuste.Name) = ajuste.Value.ValueXml.InnerText
+        Next
+    End Sub
+
+    Protected Sub New()
+        Using cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
+            cn.Open()
+            Call New SqlCommand(File.ReadAllText(Path.Combine(Datos, "seed.sql")), cn).ExecuteNonQuery()
+            Dim cmd As New SqlCommand("UPDATE miratix_emisor SET RutaCertificado = @ruta, ClaveCertificado = @clave WHERE IdEmisor = 1; UPDATE miratix_sistema SET RutaCarpetaSUNAT = @carpeta", cn)
+            cmd.Parameters.AddWithValue("@ruta", Path.Combine(Datos, "emisor.p12"))
+            cmd.Parameters.AddWithValue("@clave", "miratix")
+            cmd.Parameters.AddWithValue("@carpeta", Carpeta)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' First value of a query on the web database.
+    ''' </summary>
+    Protected Shared Function ConsultaWeb(ByVal sql As String, ByVal id As Integer) As Object
+        Using cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantesWeb())
+            cn.Open()
+            Dim cmd As New SqlCommand(sql, cn)
+            cmd.Parameters.AddWithValue("@id", id)
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A CDR as the authority sends it, zipped under R-&lt;name&gt;.xml.
+    ''' </summary>
+    Protected Shared Function ZipCDR(ByVal nombre As String, ByVal codigo As String, ByVal descripcion As String) As Byte()
+        Dim cdr = "<?xml version=""1.0"" encoding=""UTF-8""?><ApplicationResponse xmlns=""urn:oasis:names:specification:ubl:schema:xsd:ApplicationResponse-2"" xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" xmlns:cbc=""urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"">" &
+            "<cbc:ID>1</cbc:ID><cbc:Note>Observacion de prueba</cbc:Note><cac:DocumentResponse><cac:Response><cbc:ReferenceID>" & nombre & "</cbc:ReferenceID><cbc:ResponseCode>" & codigo & "</cbc:ResponseCode>" &
+            "<cbc:Description>" & descripcion & "</cbc:Description></cac:Response><cac:DocumentReference><cbc:ID>" & nombre & "</cbc:ID><cbc:DocumentDescription>https://qr.example/" & nombre & "</cbc:DocumentDescription></cac:DocumentReference></cac:DocumentResponse></ApplicationResponse>"
+        Using ms As New MemoryStream()
+            Using zip As New ZipArchive(ms, ZipArchiveMode.Create, True)
+                Using w As New StreamWriter(zip.CreateEntry("R-" & nombre & ".xml").Open())
+                    w.Write(cdr)
+                End Using
+            End Using
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Loads a written document and checks its signature with the test certificate.
+    ''' </summary>
+    Protected Shared Function FirmaValida(ByVal ruta As String) As Boolean
+        Dim doc As New XmlDocument With {.PreserveWhitespace = True}
+        doc.Load(ruta)
+        Dim firma As New SignedXml(doc)
+        firma.LoadXml(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0))
+        Return firma.CheckSignature(New X509Certificate2(Path.Combine(Datos, "emisor.p12"), "miratix"), True)
+    End Function
+
+End Class
