@@ -39,6 +39,11 @@ Public Class ArchivosTests
     End Sub
 
     <Fact>
+    Public Sub CreateXML_SinRutaSeRechazaAntesDeEscribir()
+        Assert.Throws(Of ArgumentException)(Sub() Call New SunatRetentionXmlBuilder().CreateXML(" ", New RetencionBE))
+    End Sub
+
+    <Fact>
     Public Sub UnZipXML_ExtraeSoloXmlDentroDeLaCarpeta()
         Dim carpeta = Path.Combine(Path.GetTempPath(), "unzip-" & Guid.NewGuid().ToString("N"), "sub")
         Directory.CreateDirectory(carpeta)

@@ -41,10 +41,10 @@ Public MustInherit Class ConServidores
     End Sub
 
     ''' <summary>
-    ''' First value of a query on the web database.
+    ''' First value of a query with the parameter @id.
     ''' </summary>
-    Protected Shared Function ConsultaWeb(ByVal sql As String, ByVal id As Integer) As Object
-        Using cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantesWeb())
+    Protected Shared Function Consulta(ByVal conexion As String, ByVal sql As String, ByVal id As Integer) As Object
+        Using cn As New SqlConnection(conexion)
             cn.Open()
             Dim cmd As New SqlCommand(sql, cn)
             cmd.Parameters.AddWithValue("@id", id)
@@ -53,20 +53,36 @@ Public MustInherit Class ConServidores
     End Function
 
     ''' <summary>
-    ''' A CDR as the authority sends it, zipped under R-&lt;name&gt;.xml.
+    ''' A CDR as the authority sends it for the document nombre.
     ''' </summary>
-    Protected Shared Function ZipCDR(ByVal nombre As String, ByVal codigo As String, ByVal descripcion As String) As Byte()
-        Dim cdr = "<?xml version=""1.0"" encoding=""UTF-8""?><ApplicationResponse xmlns=""urn:oasis:names:specification:ubl:schema:xsd:ApplicationResponse-2"" xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" xmlns:cbc=""urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"">" &
+    Protected Shared Function CDR(ByVal nombre As String, ByVal codigo As String, ByVal descripcion As String) As String
+        Return "<?xml version=""1.0"" encoding=""UTF-8""?><ApplicationResponse xmlns=""urn:oasis:names:specification:ubl:schema:xsd:ApplicationResponse-2"" xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" xmlns:cbc=""urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"">" &
             "<cbc:ID>1</cbc:ID><cbc:Note>Observacion de prueba</cbc:Note><cac:DocumentResponse><cac:Response><cbc:ReferenceID>" & nombre & "</cbc:ReferenceID><cbc:ResponseCode>" & codigo & "</cbc:ResponseCode>" &
             "<cbc:Description>" & descripcion & "</cbc:Description></cac:Response><cac:DocumentReference><cbc:ID>" & nombre & "</cbc:ID><cbc:DocumentDescription>https://qr.example/" & nombre & "</cbc:DocumentDescription></cac:DocumentReference></cac:DocumentResponse></ApplicationResponse>"
+    End Function
+
+    ''' <summary>
+    ''' The same CDR zipped under R-nombre.xml.
+    ''' </summary>
+    Protected Shared Function ZipCDR(ByVal nombre As String, ByVal codigo As String, ByVal descripcion As String) As Byte()
         Using ms As New MemoryStream()
             Using zip As New ZipArchive(ms, ZipArchiveMode.Create, True)
                 Using w As New StreamWriter(zip.CreateEntry("R-" & nombre & ".xml").Open())
-                    w.Write(cdr)
+                    w.Write(CDR(nombre, codigo, descripcion))
                 End Using
             End Using
             Return ms.ToArray()
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Writes a CDR file into this test's folder and returns its path.
+    ''' </summary>
+    Protected Function ArchivoCDR(ByVal nombre As String, ByVal codigo As String, ByVal descripcion As String) As String
+        Directory.CreateDirectory(Carpeta)
+        Dim ruta = Path.Combine(Carpeta, "R-" & nombre & ".xml")
+        File.WriteAllText(ruta, CDR(nombre, codigo, descripcion))
+        Return ruta
     End Function
 
     ''' <summary>

@@ -505,7 +505,7 @@ Public Class RetencionDAO
         Dim observacion As String = ResponseCode & " - " & descripcion
 
         ' Grabar Estado sunat
-        SaveEstadoSunat(idRetencion, idEstadoSunat, observacion, DateTime.Now)
+        resultado = SaveEstadoSunat(idRetencion, idEstadoSunat, observacion, DateTime.Now)
 
         Return resultado
     End Function

@@ -1030,7 +1030,8 @@ CREATE TABLE miratix_comprobante_web (
   RutaArchivoPDF VARCHAR(500) NULL,
   RutaArchivoXML VARCHAR(500) NULL,
   FechaRegistro DATETIME NULL,
-  CodLocal VARCHAR(10) NULL
+  CodLocal VARCHAR(10) NULL,
+  UNIQUE KEY uq_comprobante_web (Tipo, NumeroRUC, NumeroCorrelativo)
 );
 
 DELIMITER $$
