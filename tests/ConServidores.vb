@@ -10,7 +10,7 @@ Imports System.Xml
 
 ''' <summary>
 ''' Base of the tests that run against the local servers (servers.sh): each test starts from the
-''' seed, with the emitter's certificate and the system folder pointed at this run's files.
+''' example's seed and the tests' own, with the system folder pointed at this test's folder.
 ''' </summary>
 Public MustInherit Class ConServidores
 
@@ -31,10 +31,10 @@ Public MustInherit Class ConServidores
     Protected Sub New()
         Using cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
             cn.Open()
+            Call New SqlCommand(File.ReadAllText(Path.Combine(Datos, "ejemplo.sql")), cn).ExecuteNonQuery()
             Call New SqlCommand(File.ReadAllText(Path.Combine(Datos, "seed.sql")), cn).ExecuteNonQuery()
-            Dim cmd As New SqlCommand("UPDATE miratix_emisor SET RutaCertificado = @ruta, ClaveCertificado = @clave WHERE IdEmisor = 1; UPDATE miratix_sistema SET RutaCarpetaSUNAT = @carpeta", cn)
+            Dim cmd As New SqlCommand("UPDATE miratix_emisor SET RutaCertificado = @ruta WHERE IdEmisor = 1; UPDATE miratix_sistema SET RutaCarpetaSUNAT = @carpeta", cn)
             cmd.Parameters.AddWithValue("@ruta", Path.Combine(Datos, "emisor.p12"))
-            cmd.Parameters.AddWithValue("@clave", "miratix")
             cmd.Parameters.AddWithValue("@carpeta", Carpeta)
             cmd.ExecuteNonQuery()
         End Using

@@ -91,6 +91,9 @@ Public Class TdsReader
             Case &H26, &H68, &H6D, &H6F : t.Len = U8()          ' INTN, BITN, FLTN, DATETIMN
             Case &H6A, &H6C : t.Len = U8() : t.Prec = U8() : t.Scale = U8() ' DECIMALN, NUMERICN
             Case &H28                                             ' DATEN
+            Case &H22, &H23, &H63                                 ' IMAGE, TEXT, NTEXT: 4-byte length
+                t.Len = I32()
+                If t.Tag <> &H22 Then Pos += 5
             Case Else
                 If Not t.IsUShortLen Then Throw New NotSupportedException($"TDS parameter type 0x{t.Tag:X2} is not supported")
                 t.Len = U16()
@@ -100,6 +103,12 @@ Public Class TdsReader
     End Function
 
     Public Function Value(t As TdsType) As Object
+        If t.Tag = &H22 OrElse t.Tag = &H23 OrElse t.Tag = &H63 Then
+            Dim n = I32()
+            If n = -1 Then Return DBNull.Value
+            Dim raw = Bytes(n)
+            Return If(t.Tag = &H63, Encoding.Unicode.GetString(raw), If(t.Tag = &H23, TdsType.Ansi.GetString(raw), CObj(raw)))
+        End If
         If t.IsUShortLen Then
             Dim raw As Byte()
             If t.Len = &HFFFF Then
