@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports MIRATIX.FRAMEWORK
 
 Public Class EmisorDAO
 
