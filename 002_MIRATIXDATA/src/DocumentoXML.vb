@@ -16,16 +16,16 @@ Public Class DocumentoXML
         writer.WriteStartElement("cac:TaxTotal")
         WriteMonto(writer, "cbc:TaxAmount", NotaDebitoBE.CodMonedaNotaDebito, Igv + Isc + Otros)
 
-        TaxSubtotal(writer, NotaDebitoBE, Monto(NotaDebitoBE.TotalVentasGravadas), Igv, "S", NotaDebitoBE.PorcIgvNotaDebito,
+        TaxSubtotal(writer, NotaDebitoBE, Igv, NotaDebitoBE.PorcIgvNotaDebito,
                     NotaDebitoBE.CodTributoIgv, NotaDebitoBE.NomTributoIgv, NotaDebitoBE.CodTributoInternacionalIgv)
 
         If Isc > 0 Then
-            TaxSubtotal(writer, NotaDebitoBE, Monto(NotaDebitoBE.TotalVentasGravadas), Isc, "S", Nothing,
+            TaxSubtotal(writer, NotaDebitoBE, Isc, Nothing,
                         NotaDebitoBE.CodTributoIsc, NotaDebitoBE.NomTributoIsc, NotaDebitoBE.CodTributoInternacionalIsc)
         End If
 
         If Otros > 0 Then
-            TaxSubtotal(writer, NotaDebitoBE, Monto(NotaDebitoBE.TotalVentasGravadas), Otros, "S", Nothing,
+            TaxSubtotal(writer, NotaDebitoBE, Otros, Nothing,
                         NotaDebitoBE.CodOtrosTributos, NotaDebitoBE.NomOtrosTributos, NotaDebitoBE.CodInternacionalOtrosTributos)
         End If
 
@@ -33,17 +33,20 @@ Public Class DocumentoXML
 
     End Sub
 
-    Private Sub TaxSubtotal(ByVal writer As XmlTextWriter, ByVal NotaDebitoBE As NotaDebitoBE, ByVal Base As Decimal, ByVal Impuesto As Decimal,
-                            ByVal Categoria As String, ByVal Porcentaje As String, ByVal CodTributo As String, ByVal NomTributo As String, ByVal CodInternacional As String)
+    ''' <summary>
+    ''' One tax over the note's taxable sales, in category "S" as the note's lines are.
+    ''' </summary>
+    Private Sub TaxSubtotal(ByVal writer As XmlTextWriter, ByVal NotaDebitoBE As NotaDebitoBE, ByVal Impuesto As Decimal,
+                            ByVal Porcentaje As String, ByVal CodTributo As String, ByVal NomTributo As String, ByVal CodInternacional As String)
         writer.WriteStartElement("cac:TaxSubtotal")
-        WriteMonto(writer, "cbc:TaxableAmount", NotaDebitoBE.CodMonedaNotaDebito, Base)
+        WriteMonto(writer, "cbc:TaxableAmount", NotaDebitoBE.CodMonedaNotaDebito, Monto(NotaDebitoBE.TotalVentasGravadas))
         WriteMonto(writer, "cbc:TaxAmount", NotaDebitoBE.CodMonedaNotaDebito, Impuesto)
         writer.WriteStartElement("cac:TaxCategory")
         writer.WriteStartElement("cbc:ID")
         writer.WriteAttributeString("schemeID", "UN/ECE 5305")
         writer.WriteAttributeString("schemeName", "Codigo de tributos")
         writer.WriteAttributeString("schemeAgencyName", "United Nations Economic Commission for Europe")
-        writer.WriteString(Categoria)
+        writer.WriteString("S")
         writer.WriteEndElement()
         If Porcentaje IsNot Nothing Then
             writer.WriteElementString("cbc:Percent", Porcentaje)
