@@ -19,7 +19,7 @@ Public MustInherit Class ConServidores
 
     ''' <summary>
     ''' Under the test host Mono's settings provider looks for the settings beside the entry
-    ''' assembly, which a test domain lacks; this hands it the values of the tests' App.config.
+    ''' assembly, which a test domain lacks; this hands it the values of the App.config the tests use.
     ''' </summary>
     Shared Sub New()
         Dim ajustes = CType(Type.GetType("My.MySettings, App").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
