@@ -86,11 +86,11 @@ Public MustInherit Class ConServidores
     End Function
 
     ''' <summary>
-    ''' Loads a written document and checks its signature with the test certificate.
+    ''' Loads a document's bytes and checks its signature with the test certificate.
     ''' </summary>
-    Protected Shared Function FirmaValida(ByVal ruta As String) As Boolean
+    Protected Shared Function FirmaValida(ByVal xml As Byte()) As Boolean
         Dim doc As New XmlDocument With {.PreserveWhitespace = True}
-        doc.Load(ruta)
+        doc.Load(New MemoryStream(xml))
         Dim firma As New SignedXml(doc)
         firma.LoadXml(doc.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)(0))
         Return firma.CheckSignature(New X509Certificate2(Path.Combine(Datos, "emisor.p12"), "miratix"), True)

@@ -16,8 +16,25 @@ Public Class DocumentosTests
     Private Shared Function Documento(ruta As String, nombre As String) As XDocument
         Assert.Equal(nombre, Path.GetFileName(ruta))
         Assert.StartsWith("<?xml version=""1.0"" encoding=""ISO-8859-1""", File.ReadAllText(ruta), StringComparison.OrdinalIgnoreCase)
-        Assert.True(FirmaValida(ruta))
+        Assert.True(FirmaValida(File.ReadAllBytes(ruta)))
         Return XDocument.Load(ruta)
+    End Function
+
+    ''' <summary>
+    ''' Checks that the zip holds the signed file under its name, byte for byte, and that this copy verifies.
+    ''' </summary>
+    Private Shared Sub ZipConElFirmado(zip As String, ruta As String)
+        Using archivo = ZipFile.OpenRead(zip), copia As New MemoryStream()
+            Dim entrada = archivo.Entries.Single()
+            Assert.Equal(Path.GetFileName(ruta), entrada.FullName)
+            entrada.Open().CopyTo(copia)
+            Assert.Equal(File.ReadAllBytes(ruta), copia.ToArray())
+            Assert.True(FirmaValida(copia.ToArray()))
+        End Using
+    End Sub
+
+    Private Shared Function Nombre(doc As XDocument, parte As String) As String
+        Return doc.Root.Element(cac + parte).Descendants(cbc + "RegistrationName").First().Value
     End Function
 
     Private Shared Function Ids(doc As XDocument, parte As String) As String()
@@ -33,6 +50,8 @@ Public Class DocumentosTests
         Assert.Equal(eEstadoSunat.PendienteEnvio, CType(be.Estado, eEstadoSunat))
         Assert.Contains("20100000001", Ids(doc, "DespatchSupplierParty"))
         Assert.Contains("20500000003", Ids(doc, "DeliveryCustomerParty"))
+        Assert.Equal("COMERCIAL MUÑOZ & HIJOS S.A.C.", Nombre(doc, "DeliveryCustomerParty"))
+        ZipConElFirmado(dao.ZipXML(1), be.ArchivoXml)
         Assert.Equal({"PRD-0001", "PRD-0002"}, doc.Root.Elements(cac + "DespatchLine").Select(Function(l) l.Descendants(cac + "SellersItemIdentification").First().Value))
         ' Motive 01: no related document block.
         Assert.Null(doc.Root.Element(cac + "AdditionalDocumentReference"))
@@ -42,8 +61,11 @@ Public Class DocumentosTests
     Public Sub GuiaRemision_xCreateFileXML21_MotivoOchoLlevaDocumentoRelacionado()
         Dim dao As New GuiaRemisionDAO
         dao.xCreateFileXML21(2)
-        Dim doc = Documento(dao.GetByID(2).ArchivoXml, "20100000001-09-T001-00000002.xml")
+        Dim ruta = dao.GetByID(2).ArchivoXml
+        Dim doc = Documento(ruta, "20100000001-09-T001-00000002.xml")
         Assert.Equal("118-2026-10-012345", doc.Root.Element(cac + "AdditionalDocumentReference").Element(cbc + "ID").Value)
+        Assert.Equal("JOSÉ ÑAHUI QUISPE", Nombre(doc, "DeliveryCustomerParty"))
+        ZipConElFirmado(dao.ZipXML(2), ruta)
         Assert.Equal(2, doc.Root.Elements(cac + "DespatchLine").Count())
     End Sub
 
@@ -55,6 +77,7 @@ Public Class DocumentosTests
         Dim doc = Documento(be.ArchivoXml, "20100000001-31-V001-00000001.xml")
         Assert.Equal(2, be.Estado)
         Assert.Contains("20100000001", Ids(doc, "DespatchSupplierParty"))
+        Assert.Equal("FERRETERÍA SÁNCHEZ E.I.R.L.", Nombre(doc, "DeliveryCustomerParty"))
         Assert.Equal(2, doc.Root.Elements(cac + "DespatchLine").Count())
     End Sub
 
@@ -68,7 +91,9 @@ Public Class DocumentosTests
         Dim impuesto = doc.Root.Element(cac + "TaxTotal")
         Assert.Equal(be.TotalIgvNotaDebito, impuesto.Element(cac + "TaxSubtotal").Element(cbc + "TaxAmount").Value)
         Assert.Equal("20500000003", Ids(doc, "AccountingCustomerParty").First())
+        Assert.Equal("COMERCIAL MUÑOZ & HIJOS S.A.C.", Nombre(doc, "AccountingCustomerParty"))
         Assert.Equal(2, doc.Root.Elements(cac + "DebitNoteLine").Count())
+        ZipConElFirmado(dao.ZipXML(1), be.RutaComprobanteXML)
     End Sub
 
     <Fact>
@@ -80,9 +105,8 @@ Public Class DocumentosTests
         Assert.Equal(eEstadoSunat.PendienteEnvio, CType(be.IdEstadoSunat, eEstadoSunat))
         Assert.Equal("signatureKG", doc.Descendants(XName.Get("Signature", "http://www.w3.org/2000/09/xmldsig#")).First().Attribute("Id").Value)
         Assert.Equal(2, doc.Root.Elements(XName.Get("SUNATRetentionDocumentReference", "urn:sunat:names:specification:ubl:peru:schema:xsd:SunatAggregateComponents-1")).Count())
-        Using zip = ZipFile.OpenRead(Path.ChangeExtension(be.XmlNombreArchivo, "zip"))
-            Assert.Equal({"20100000001-20-R001-00000002.xml"}, zip.Entries.Select(Function(e) e.FullName))
-        End Using
+        Assert.Equal("JOSÉ ÑAHUI QUISPE", Nombre(doc, "ReceiverParty"))
+        ZipConElFirmado(Path.ChangeExtension(be.XmlNombreArchivo, "zip"), be.XmlNombreArchivo)
     End Sub
 
     <Fact>
@@ -92,13 +116,7 @@ Public Class DocumentosTests
         Dim ruta = dao.GetByID(2).ArchivoXml
         Dim zip = dao.ZipXML(2)
         Assert.Equal(Path.ChangeExtension(ruta, "zip"), zip)
-        Using archivo = ZipFile.OpenRead(zip)
-            Dim entrada = archivo.Entries.Single()
-            Assert.Equal(Path.GetFileName(ruta), entrada.FullName)
-            Using lector As New StreamReader(entrada.Open())
-                Assert.Equal(File.ReadAllText(ruta), lector.ReadToEnd())
-            End Using
-        End Using
+        ZipConElFirmado(zip, ruta)
     End Sub
 
     <Fact>

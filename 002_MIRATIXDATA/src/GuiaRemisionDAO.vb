@@ -540,12 +540,12 @@ Public Class GuiaRemisionDAO
         '----------------------------------------------------
         'Formateando cadena segun en el encoding que se genero el XML sino hay error en la visualización
         '----------------------------------------------------
-        Dim sText As String = File.ReadAllText(RutaXML & NombreArchivo & Extension)
+        Dim sText As String = File.ReadAllText(RutaXML & NombreArchivo & Extension, System.Text.Encoding.GetEncoding("ISO-8859-1"))
         ' XmlTextWriter puts the encoding name in lower case in the declaration, and this rewrites
         ' it to upper case. The replace is plain text, so the same text inside any observation,
         ' name or address is changed as well.
         sText = sText.Replace("iso-8859-1", "ISO-8859-1")
-        System.IO.File.WriteAllText(RutaXML & NombreArchivo & Extension, sText)
+        System.IO.File.WriteAllText(RutaXML & NombreArchivo & Extension, sText, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
         '----------------------------------------------------
         'Actualizando ruta del archivo XML
@@ -764,9 +764,9 @@ Public Class GuiaRemisionDAO
         '----------------------------------------------------
         'Formateando cadena segun en el encoding que se genero el XML sino hay error en la visualización
         '----------------------------------------------------
-        Dim sText As String = File.ReadAllText(RutaXML & NombreArchivo & Extension)
+        Dim sText As String = File.ReadAllText(RutaXML & NombreArchivo & Extension, System.Text.Encoding.GetEncoding("ISO-8859-1"))
         sText = sText.Replace("iso-8859-1", "ISO-8859-1")
-        System.IO.File.WriteAllText(RutaXML & NombreArchivo & Extension, sText)
+        System.IO.File.WriteAllText(RutaXML & NombreArchivo & Extension, sText, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
         '----------------------------------------------------
         'Actualizando ruta del archivo XML
@@ -804,10 +804,9 @@ Public Class GuiaRemisionDAO
                 ' The entry holds only the file name, with no folder.
                 Dim zippedfile As ZipArchiveEntry = archive.CreateEntry(Path.GetFileName(GuiaRemisionBE.RutaComprobanteXML))
 
-                ' The entry receives the file's text re-encoded by StreamWriter as UTF-8 without a
-                ' BOM, not a byte copy of the XML file.
-                Dim oStreamWriter As StreamWriter = New StreamWriter(zippedfile.Open())
-                oStreamWriter.Write(My.Computer.FileSystem.ReadAllText(GuiaRemisionBE.RutaComprobanteXML))
+                ' The entry receives the XML file's bytes as they are, so the signature still holds.
+                Dim oStreamWriter As BinaryWriter = New BinaryWriter(zippedfile.Open())
+                oStreamWriter.Write(My.Computer.FileSystem.ReadAllBytes(GuiaRemisionBE.RutaComprobanteXML))
 
                 oStreamWriter.Flush()
                 ' Closing the writer closes the entry stream. That must happen before the archive

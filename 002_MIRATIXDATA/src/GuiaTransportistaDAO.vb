@@ -1073,11 +1073,11 @@ Public Class GuiaTransportistaDAO
         objEscritor.Close()
         objEscritor.Dispose()
 
-        Dim archivoXML As String = File.ReadAllText(RutaCarpeta & Temporal & Extencion)
+        Dim archivoXML As String = File.ReadAllText(RutaCarpeta & Temporal & Extencion, System.Text.Encoding.GetEncoding("ISO-8859-1"))
         ' The replace acts on the whole text, not only the declaration, so any other occurrence of
         ' that lower-case name in the data changes too.
         archivoXML = archivoXML.Replace("iso-8859-1", "ISO-8859-1")
-        File.WriteAllText(RutaCarpeta & Temporal & Extencion, archivoXML)
+        File.WriteAllText(RutaCarpeta & Temporal & Extencion, archivoXML, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
         ' The path is stored and the state reset to PendienteEnvio before signing. A signing
         ' failure therefore leaves the record pointing at an unsigned file.
@@ -1105,8 +1105,8 @@ Public Class GuiaTransportistaDAO
             Using archive As ZipArchive = New ZipArchive(zip, ZipArchiveMode.Create)
                 ' The entry name is the XML file name without folders.
                 Dim entry As ZipArchiveEntry = archive.CreateEntry(Path.GetFileName(GuiaTransportistaBE.RutaComprobanteXML))
-                Dim MyWriter As StreamWriter = New StreamWriter(entry.Open())
-                MyWriter.Write(My.Computer.FileSystem.ReadAllText(GuiaTransportistaBE.RutaComprobanteXML))
+                Dim MyWriter As BinaryWriter = New BinaryWriter(entry.Open())
+                MyWriter.Write(My.Computer.FileSystem.ReadAllBytes(GuiaTransportistaBE.RutaComprobanteXML))
                 MyWriter.Flush()
                 MyWriter.Close()
             End Using

@@ -477,9 +477,9 @@ Public Class NotaDebitoDAO
         ' This rewrites the whole file so that each "iso-8859-1", including any inside the
         ' content, becomes upper case. It must finish before signing, because any change to a
         ' signed file invalidates its signature.
-        Dim all As String = File.ReadAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo)
+        Dim all As String = File.ReadAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, Encoding.GetEncoding("ISO-8859-1"))
         all = all.Replace("iso-8859-1", "ISO-8859-1")
-        File.WriteAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, all)
+        File.WriteAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, all, Encoding.GetEncoding("ISO-8859-1"))
 
         ' This stores the path and resets the status to PendienteEnvio before signing, so
         ' regenerating a note always returns it to pending.
@@ -507,8 +507,8 @@ Public Class NotaDebitoDAO
             Using archive = New ZipArchive(fs, ZipArchiveMode.Create)
                 ' The entry holds only the file name, with no folders.
                 Dim entry = archive.CreateEntry(Path.GetFileName(NotaDebitoBE.RutaComprobanteXML))
-                Dim writer = New StreamWriter(entry.Open())
-                writer.Write(My.Computer.FileSystem.ReadAllText(NotaDebitoBE.RutaComprobanteXML))
+                Dim writer = New BinaryWriter(entry.Open())
+                writer.Write(My.Computer.FileSystem.ReadAllBytes(NotaDebitoBE.RutaComprobanteXML))
                 writer.Flush()
                 ' The entry stream must be closed before the archive is disposed. Create mode
                 ' allows only one open entry at a time and writes the archive's directory on

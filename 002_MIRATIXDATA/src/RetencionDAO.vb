@@ -239,11 +239,9 @@ Public Class RetencionDAO
         Using fileZipStream = New FileStream(fullNameFileZip, FileMode.Create)
             Using archive As System.IO.Compression.ZipArchive = New System.IO.Compression.ZipArchive(fileZipStream, System.IO.Compression.ZipArchiveMode.Create)
                 Dim fileEntry As System.IO.Compression.ZipArchiveEntry = archive.CreateEntry(Path.GetFileName(fullNameFileXML))
-                ' Content passes through text. StreamWriter writes UTF-8 without a BOM, so the
-                ' entry bytes can differ from the file on disk when it is another encoding or
-                ' starts with a BOM.
-                Dim writer As StreamWriter = New StreamWriter(fileEntry.Open())
-                writer.Write(My.Computer.FileSystem.ReadAllText(fullNameFileXML))
+                ' The entry holds the file's bytes as they are on disk.
+                Dim writer As BinaryWriter = New BinaryWriter(fileEntry.Open())
+                writer.Write(My.Computer.FileSystem.ReadAllBytes(fullNameFileXML))
                 writer.Flush()
                 ' Closing the writer closes the entry stream, which has to happen before the
                 ' archive is disposed and written out.

@@ -159,7 +159,7 @@ Module Program
                 errors.Add(Problem("2007", "hashZip no es el SHA-256 (hex en minusculas) del zip recibido"))
             End If
             xmlBytes = ReadEntry(zip, name & ".xml", errors)
-            If xmlBytes IsNot Nothing Then doc = ParseLenient(xmlBytes, errors)
+            If xmlBytes IsNot Nothing Then doc = Parse(xmlBytes, errors)
             If doc IsNot Nothing AndAlso nameMatch.Success Then CheckDocument(doc, nameMatch, errors)
         End If
 
@@ -207,20 +207,12 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' The XML may declare ISO-8859-1 while its bytes are UTF-8, so the bytes are decoded as UTF-8
-    ''' when they are valid UTF-8 and as Latin-1 otherwise; the declared encoding is ignored.
+    ''' Reads the XML's bytes in the encoding that its declaration names.
     ''' </summary>
-    Private Function ParseLenient(bytes As Byte(), errors As List(Of Object)) As XDocument
-        Dim text As String
-        Try
-            text = New UTF8Encoding(False, True).GetString(bytes)
-        Catch ex As DecoderFallbackException
-            text = Encoding.Latin1.GetString(bytes)
-        End Try
-        text = text.TrimStart(ChrW(&HFEFF))
+    Private Function Parse(bytes As Byte(), errors As List(Of Object)) As XDocument
         Try
             Dim settings As New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Prohibit, .XmlResolver = Nothing}
-            Using reader = XmlReader.Create(New StringReader(text), settings)
+            Using reader = XmlReader.Create(New MemoryStream(bytes), settings)
                 Return XDocument.Load(reader)
             End Using
         Catch ex As XmlException

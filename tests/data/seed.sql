@@ -11,6 +11,11 @@ INSERT INTO MIRATIX_DATA.miratix_proveedor_electronico (IdProveedor, DesProveedo
   (2, 'OPERADOR DE SERVICIOS ELECTRONICOS', 1, 0),
   (3, 'PROVEEDOR API GRE', 0, 1);
 
+-- Names with Ñ and accented vowels, which each document's XML and its zipped copy must keep.
+UPDATE MIRATIX_DATA.miratix_guia_remision SET RazonSocialDestinatario = 'COMERCIAL MUÑOZ & HIJOS S.A.C.' WHERE IdGuiaRemision = 1;
+UPDATE MIRATIX_DATA.miratix_guia_remision SET RazonSocialDestinatario = 'JOSÉ ÑAHUI QUISPE' WHERE IdGuiaRemision = 2;
+UPDATE MIRATIX_DATA.miratix_guia_transportista SET RazonSocialDestinatario = 'FERRETERÍA SÁNCHEZ E.I.R.L.';
+
 -- Debit notes (08) on invoice F001-00000123, IGV 18%.
 INSERT INTO MIRATIX_DATA.miratix_nota_debito
   (IdNotaDebito, FecEmisionNotaDebito, HoraEmisionNotaDebito, CodTipoDocumentoSunat, NumCorrelativo, CodMonedaNotaDebito,
@@ -26,7 +31,7 @@ INSERT INTO MIRATIX_DATA.miratix_nota_debito
 VALUES
   (1, '2026-12-01', '11:00:00', '08', 'FD01-00000001', 'PEN',
    '01', 'INTERESES POR MORA', 'PAGO FUERA DE PLAZO DE LA FACTURA F001-00000123', '01', 'F001-00000123',
-   '6', '20500000003', 'DISTRIBUIDORA LIMA NORTE S.A.C.', 'facturacion@limanorte.com.pe', 'AV. INDUSTRIAL 3500 - SAN MARTIN DE PORRES',
+   '6', '20500000003', 'COMERCIAL MUÑOZ & HIJOS S.A.C.', 'facturacion@limanorte.com.pe', 'AV. INDUSTRIAL 3500 - SAN MARTIN DE PORRES',
    '1001', 150.00, '1002', 0.00, '1003', 0.00,
    27.00, '1000', 'VAT', 'IGV',
    0.00, '2000', 'EXC', 'ISC',
@@ -36,7 +41,7 @@ VALUES
    'PC-CAJA', 1, '2026-12-01 11:00:00', '2026-12-01 11:00:00', '1000'),
   (2, '2026-12-10', '15:20:00', '08', 'FD01-00000002', 'PEN',
    '02', 'AUMENTO EN EL VALOR', 'AJUSTE DE PRECIO PACTADO EN LA FACTURA F001-00000123', '01', 'F001-00000123',
-   '6', '20500000003', 'DISTRIBUIDORA LIMA NORTE S.A.C.', 'facturacion@limanorte.com.pe', 'AV. INDUSTRIAL 3500 - SAN MARTIN DE PORRES',
+   '6', '20500000003', 'COMERCIAL MUÑOZ & HIJOS S.A.C.', 'facturacion@limanorte.com.pe', 'AV. INDUSTRIAL 3500 - SAN MARTIN DE PORRES',
    '1001', 280.00, '1002', 0.00, '1003', 0.00,
    50.40, '1000', 'VAT', 'IGV',
    0.00, '2000', 'EXC', 'ISC',
@@ -73,14 +78,14 @@ VALUES
   (1, 'R001-00000001', '2026-12-01',
    '20100000001', '6', 'ANDINA DEL PACIFICO', 'COMERCIALIZADORA ANDINA DEL PACIFICO S.A.C.', '150101',
    'AV. CENTRAL 1050', 'CERCADO DE LIMA', 'LIMA', 'LIMA', 'LIMA', 'PE',
-   '20600000004', '6', 'SUMINISTROS DEL SUR', 'SUMINISTROS INDUSTRIALES DEL SUR S.A.C.', '040101', 'CAL. MERCADERES 410',
+   '20600000004', '6', 'SUMINISTROS DEL SUR', 'JOSÉ ÑAHUI QUISPE', '040101', 'CAL. MERCADERES 410',
    'CERCADO', 'AREQUIPA', 'AREQUIPA', 'AREQUIPA', 'PE', 'cobranzas@suministrosdelsur.com.pe',
    '01', 3.00, 'RETENCION POR PAGO DE FACTURAS DE NOVIEMBRE', 106.20, 3433.80,
    1, 1, 1, '2026-12-01 12:00:00'),
   (2, 'R001-00000002', '2026-12-10',
    '20100000001', '6', 'ANDINA DEL PACIFICO', 'COMERCIALIZADORA ANDINA DEL PACIFICO S.A.C.', '150101',
    'AV. CENTRAL 1050', 'CERCADO DE LIMA', 'LIMA', 'LIMA', 'LIMA', 'PE',
-   '20600000004', '6', 'SUMINISTROS DEL SUR', 'SUMINISTROS INDUSTRIALES DEL SUR S.A.C.', '040101', 'CAL. MERCADERES 410',
+   '20600000004', '6', 'SUMINISTROS DEL SUR', 'JOSÉ ÑAHUI QUISPE', '040101', 'CAL. MERCADERES 410',
    'CERCADO', 'AREQUIPA', 'AREQUIPA', 'AREQUIPA', 'PE', 'cobranzas@suministrosdelsur.com.pe',
    '01', 3.00, NULL, 130.20, 4209.80,
    1, 1, 1, '2026-12-10 12:00:00');
