@@ -16,15 +16,15 @@ Public MustInherit Class ConServidores
 
     Protected Shared ReadOnly Datos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
     Protected ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), "miratix-tests", Guid.NewGuid().ToString("N"))
+    Protected Shared ReadOnly Ajustes As ApplicationSettingsBase = CType(Type.GetType("My.MySettings, App").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
 
     ''' <summary>
     ''' Under the test host Mono's settings provider looks for the settings beside the entry
     ''' assembly, which a test domain lacks; this hands it the values of the App.config the tests use.
     ''' </summary>
     Shared Sub New()
-        Dim ajustes = CType(Type.GetType("My.MySettings, App").GetProperty("Default").GetValue(Nothing), ApplicationSettingsBase)
         For Each ajuste As SettingElement In CType(ConfigurationManager.GetSection("applicationSettings/My.MySettings"), ClientSettingsSection).Settings
-            ajustes(ajuste.Name) = ajuste.Value.ValueXml.InnerText
+            Ajustes(ajuste.Name) = ajuste.Value.ValueXml.InnerText
         Next
     End Sub
 

@@ -37,6 +37,14 @@ Public Class DocumentosTests
         Return doc.Root.Element(cac + parte).Descendants(cbc + "RegistrationName").First().Value
     End Function
 
+    ''' <summary>
+    ''' Checks that nothing holds the file open any longer.
+    ''' </summary>
+    Private Shared Sub Cerrado(ruta As String)
+        Using New FileStream(ruta, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+    End Sub
+
     Private Shared Function Ids(doc As XDocument, parte As String) As String()
         Return doc.Root.Element(cac + parte).Descendants(cbc + "ID").Select(Function(e) e.Value).ToArray()
     End Function
@@ -51,10 +59,14 @@ Public Class DocumentosTests
         Assert.Contains("20100000001", Ids(doc, "DespatchSupplierParty"))
         Assert.Contains("20500000003", Ids(doc, "DeliveryCustomerParty"))
         Assert.Equal("COMERCIAL MUÑOZ & HIJOS S.A.C.", Nombre(doc, "DeliveryCustomerParty"))
+        ' Public transport: the carrier's legal name, in both builders.
+        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", doc.Descendants(cac + "CarrierParty").Descendants(cbc + "RegistrationName").Single().Value)
         ZipConElFirmado(dao.ZipXML(1), be.ArchivoXml)
         Assert.Equal({"PRD-0001", "PRD-0002"}, doc.Root.Elements(cac + "DespatchLine").Select(Function(l) l.Descendants(cac + "SellersItemIdentification").First().Value))
         ' Motive 01: no related document block.
         Assert.Null(doc.Root.Element(cac + "AdditionalDocumentReference"))
+        dao.xCreateFileXML21(1)
+        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", XDocument.Load(be.ArchivoXml).Descendants(cac + "CarrierParty").Descendants(cbc + "RegistrationName").Single().Value)
     End Sub
 
     <Fact>
@@ -79,6 +91,9 @@ Public Class DocumentosTests
         Assert.Contains("20100000001", Ids(doc, "DespatchSupplierParty"))
         Assert.Equal("FERRETERÍA SÁNCHEZ E.I.R.L.", Nombre(doc, "DeliveryCustomerParty"))
         Assert.Equal(2, doc.Root.Elements(cac + "DespatchLine").Count())
+        ' The second item is a good regulated by the authority: catalogue 55 code 7022.
+        Dim regulado = doc.Descendants(cac + "AdditionalItemProperty").Single(Function(p) p.Element(cbc + "Name").Value = "Indicador de bien regulado por SUNAT")
+        Assert.Equal({"7022", "1"}, {regulado.Element(cbc + "NameCode").Value, regulado.Element(cbc + "Value").Value})
     End Sub
 
     <Fact>
@@ -92,7 +107,7 @@ Public Class DocumentosTests
         Assert.Equal(be.TotalIgvNotaDebito, impuesto.Element(cac + "TaxSubtotal").Element(cbc + "TaxAmount").Value)
         Assert.Equal("20500000003", Ids(doc, "AccountingCustomerParty").First())
         Assert.Equal("COMERCIAL MUÑOZ & HIJOS S.A.C.", Nombre(doc, "AccountingCustomerParty"))
-        Assert.Equal(2, doc.Root.Elements(cac + "DebitNoteLine").Count())
+        Assert.Equal({"1.00", "1000.00"}, doc.Root.Elements(cac + "DebitNoteLine").Select(Function(l) l.Element(cbc + "DebitedQuantity").Value))
         ZipConElFirmado(dao.ZipXML(1), be.RutaComprobanteXML)
     End Sub
 
@@ -133,11 +148,13 @@ Public Class DocumentosTests
         transportista.CreateFileXML21(1)
         transportista.SaveConstanciaRecepcionZIP(1, ZipCDR("20100000001-31-V001-00000001", "2335", "Rechazada"))
         Assert.Equal(eEstadoSunat.Rechazado, CType(transportista.GetByID(1).Estado, eEstadoSunat))
+        Cerrado(transportista.GetByID(1).RutaRespuestaSunatXML)
 
         Dim nota As New NotaDebitoDAO
         nota.CreateFileXMLV21(1)
         nota.SaveConstanciaRecepcionZIP(1, ZipCDR("20100000001-08-FD01-00000001", "0", "Aceptada"))
         Assert.Equal(eEstadoSunat.Aceptado, CType(nota.GetByID(1).Estado, eEstadoSunat))
+        Cerrado(nota.GetByID(1).RutaRespuestaSunatXML)
 
         Dim retencion As New RetencionDAO
         retencion.CreateFileXML21(1)

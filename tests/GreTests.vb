@@ -82,4 +82,26 @@ Public Class GreTests
         Assert.Equal("", dao.GetByID(2).NroTicket)
     End Sub
 
+    <Fact>
+    Public Sub SinRespuestaDelApi_ElEnvioDaElError()
+        Dim remision As New GuiaRemisionDAO, transportista As New GuiaTransportistaDAO
+        Dim emisor = New EmisorDAO().GetByID(1)
+        remision.CreateFileXML21(1)
+        remision.ZipXML(1)
+        transportista.CreateFileXML21(1)
+        transportista.ZipXML(1)
+        Dim urls = {Ajustes("UrlApiSunatGRE"), Ajustes("UrlApiNubefactGRE")}
+        ' Nothing listens on port 9 here.
+        Ajustes("UrlApiSunatGRE") = "http://127.0.0.1:9"
+        Ajustes("UrlApiNubefactGRE") = "http://127.0.0.1:9"
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() remision.EnviarGRE(remision.GetByID(1), emisor))
+            Assert.ThrowsAny(Of Exception)(Function() transportista.EnviarGRE(transportista.GetByID(1), emisor))
+            Assert.ThrowsAny(Of Exception)(Function() New NubefactApi().EnviarGRE(transportista.GetByID(1)))
+        Finally
+            Ajustes("UrlApiSunatGRE") = urls(0)
+            Ajustes("UrlApiNubefactGRE") = urls(1)
+        End Try
+    End Sub
+
 End Class

@@ -66,7 +66,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox4.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True;User ID=report_user;Password=<password>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox4.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True")>  _
         Public ReadOnly Property MIRATIX_DATA_ZALRALIXConnectionString() As String
             Get
                 Return CType(Me("MIRATIX_DATA_ZALRALIXConnectionString"),String)
@@ -76,7 +76,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox5.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True;User ID=report_user;Password=<password>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox5.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True")>  _
         Public ReadOnly Property MIRATIX_DATA_ZALRALIXConnectionString1() As String
             Get
                 Return CType(Me("MIRATIX_DATA_ZALRALIXConnectionString1"),String)
@@ -86,7 +86,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=dbserver.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True;User ID=report_user;Password=<password>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=dbserver.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True")>  _
         Public ReadOnly Property MIRATIX_DATA_ZALRALIXConnectionString2() As String
             Get
                 Return CType(Me("MIRATIX_DATA_ZALRALIXConnectionString2"),String)
@@ -96,7 +96,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox6.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True;User ID=report_user;Password=<password>")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=devbox6.example\SQLEXPRESS;Initial Catalog=MIRATIX_DATA_ZALRALIX;Persist Security Info=True")>  _
         Public ReadOnly Property MIRATIX_DATA_ZALRALIXConnectionString3() As String
             Get
                 Return CType(Me("MIRATIX_DATA_ZALRALIXConnectionString3"),String)

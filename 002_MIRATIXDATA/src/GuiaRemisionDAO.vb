@@ -338,7 +338,7 @@ Public Class GuiaRemisionDAO
             writer.WriteEndElement() '*** cac:PartyIdentification
             writer.WriteStartElement("cac:PartyLegalEntity")
             writer.WriteStartElement("cbc:RegistrationName")
-            writer.WriteCData(GuiaRemisionBE.NombreConductor)
+            writer.WriteCData(GuiaRemisionBE.RazonSocialTransportista)
             writer.WriteEndElement()
             writer.WriteEndElement() '*** cac:PartyLegalEntity
             writer.WriteEndElement() '*** /cac:CarrierParty
@@ -1323,6 +1323,7 @@ Public Class GuiaRemisionDAO
             End Select
 
         End While
+        reader.Close()
 
         Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim cmd As New SqlCommand
@@ -1537,8 +1538,8 @@ Public Class GuiaRemisionDAO
 #Region "GRE API"
 
     ''' <summary>
-    ''' Submits the zipped, signed guide and returns the parsed reply. The reply is an empty
-    ''' ResultEnvioGRE or Nothing when the call or parsing failed.
+    ''' Submits the zipped, signed guide and returns the parsed reply. A failed call, an unreadable
+    ''' reply or a failed ticket update reaches the caller as an exception.
     ''' </summary>
     Public Function EnviarGRE(ByVal GuiaRemisionBE As GuiaRemisionBE, ByVal EmisorBE As EmisorBE) As ResultEnvioGRE
 
@@ -1576,8 +1577,7 @@ Public Class GuiaRemisionDAO
             }
         }
 
-        ' Any failure inside this block is swallowed, and the method still returns Result. Errors
-        ' from the file read above are not caught here and reach the caller.
+        ' A failure inside this block is rethrown, so it reaches the caller like the file read above.
         Try
             Dim JsonBE As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
             Dim client = New RestClient(clientid)
@@ -1592,8 +1592,7 @@ Public Class GuiaRemisionDAO
             Dim responsePOST As RestResponse = client.Execute(requestPOST)
             ' RestSharp's Execute does not throw on HTTP error statuses, so an error body is
             ' deserialized the same way. An empty body deserializes to Nothing, and the numTicket
-            ' check below then throws into the empty Catch. In that case the caller receives
-            ' Nothing rather than an empty ResultEnvioGRE.
+            ' check below then throws.
             Result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ResultEnvioGRE)(responsePOST.Content)
 
             ' A ticket is stored only when the response carries one. Otherwise NroTicket keeps its
@@ -1603,7 +1602,7 @@ Public Class GuiaRemisionDAO
             End If
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return Result
@@ -1611,8 +1610,7 @@ Public Class GuiaRemisionDAO
     End Function
 
     ''' <summary>
-    ''' Returns a new empty StatusGRE when the request fails, and Nothing when the response body is
-    ''' empty.
+    ''' Rethrows a failed request, and returns Nothing when the response body is empty.
     ''' </summary>
     Public Function GetStatusGRE(ByVal IdGuiaRemision As Integer, ByVal EmisorBE As EmisorBE) As StatusGRE
 
@@ -1631,7 +1629,7 @@ Public Class GuiaRemisionDAO
             request.Headers.Add("Authorization", String.Format("Bearer {0}", EmisorBE.TokenId))
 
             ' .Result blocks the calling thread until the response arrives. Failures arrive
-            ' wrapped in AggregateException and are swallowed by the empty Catch.
+            ' wrapped in AggregateException and are rethrown.
             Dim response As HttpResponseMessage = client.SendAsync(request).Result
 
             ' Non-success status codes do not throw. Their body is deserialized as a StatusGRE, or
@@ -1639,7 +1637,7 @@ Public Class GuiaRemisionDAO
             Result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of StatusGRE)(response.Content.ReadAsStringAsync().Result)
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return Result
@@ -1800,7 +1798,7 @@ Public Class GuiaRemisionDAO
 
             writer.WriteStartElement("cac:PartyLegalEntity")
             writer.WriteStartElement("cbc:RegistrationName")
-            writer.WriteCData(GuiaRemisionBE.NombreConductor)
+            writer.WriteCData(GuiaRemisionBE.RazonSocialTransportista)
             writer.WriteEndElement()
             writer.WriteEndElement() '*** cac:PartyLegalEntity
 

@@ -1054,7 +1054,7 @@ Public Class GuiaTransportistaDAO
                 objEscritor.WriteAttributeString("listAgencyName", "PE:SUNAT")
                 objEscritor.WriteAttributeString("listName", "Propiedad del item")
                 objEscritor.WriteAttributeString("listURI", "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo55")
-                objEscritor.WriteString("7020")
+                objEscritor.WriteString("7022")
                 objEscritor.WriteEndElement() 'cbc:NameCode
                 objEscritor.WriteElementString("cbc:Value", "1")
                 objEscritor.WriteEndElement() 'cac:AdditionalItemProperty
@@ -1331,6 +1331,7 @@ Public Class GuiaTransportistaDAO
             End Select
 
         End While
+        lectorXml.Close()
 
         Dim cnBD As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim sqlComm As New SqlCommand
@@ -1539,8 +1540,8 @@ Public Class GuiaTransportistaDAO
     End Function
 
     ''' <summary>
-    ''' Submits the zipped waybill and stores the returned ticket. Every exception is swallowed, so
-    ''' the caller gets whatever result had been assigned so far.
+    ''' Submits the zipped waybill and stores the returned ticket. Every exception is rethrown to
+    ''' the caller.
     ''' </summary>
     Public Function EnviarGRE(GuiaTransportistaBE As GuiaTransportistaBE, EmisorBE As EmisorBE) As ResultEnvioGRE
         Dim result As New ResultEnvioGRE
@@ -1587,17 +1588,16 @@ Public Class GuiaTransportistaDAO
             ' way as a success and simply has no numTicket.
             Dim response As RestSharp.RestResponse = clientApi.Execute(requestApi)
 
-            ' An empty response body deserializes to Nothing. The ticket check then throws inside
-            ' the Try, and Nothing is returned to the caller.
+            ' An empty response body deserializes to Nothing, and the ticket check then throws.
             result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ResultEnvioGRE)(response.Content)
 
             ' The ticket is stored only when one came back. A failure while storing it is
-            ' swallowed below, and the ticket is still returned.
+            ' rethrown below.
             If result.numTicket IsNot Nothing Then
                 UpdateNroTicket(GuiaTransportistaBE.IdGuiaTransportista, result.numTicket, result.fecRecepcion)
             End If
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return result
@@ -1636,8 +1636,8 @@ Public Class GuiaTransportistaDAO
     End Function
 
     ''' <summary>
-    ''' Queries the submission status by the stored ticket. Returns a new empty StatusGRE on any
-    ''' error, and Nothing for an empty body.
+    ''' Queries the submission status by the stored ticket. Rethrows any error, and returns Nothing
+    ''' for an empty body.
     ''' </summary>
     Public Function GetStatusGRE(idGuiaTransportista As Integer, EmisorBE As EmisorBE) As StatusGRE
         Dim result As New StatusGRE
@@ -1658,7 +1658,7 @@ Public Class GuiaTransportistaDAO
             result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of StatusGRE)(taskhttp.Content.ReadAsStringAsync().Result)
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return result

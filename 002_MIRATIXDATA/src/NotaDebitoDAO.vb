@@ -52,7 +52,7 @@ Public Class NotaDebitoDAO
     Public Sub CreateFileXMLV21(ByVal IdNotaDebito As Integer)
         ' The steps run in a fixed order: write the XML, rewrite its declaration, store the
         ' path as PendienteEnvio, then sign. If signing fails, the row already points at the
-        ' unsigned file as pending. Double.Parse, Decimal.Parse and "N2" below take no
+        ' unsigned file as pending. Double.Parse and Decimal.Parse below take no
         ' culture, so they follow es-PE. This culture stays set on the calling thread after
         ' the method returns.
         Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture("es-PE")
@@ -70,7 +70,7 @@ Public Class NotaDebitoDAO
         ' name is later used for the ZIP, the PDF and the "R-" response file.
         VarNombreArchivo = VarNombreArchivo & "-" & NotaDebitoBE.CodTipoDocumentoSunat & "-" & NotaDebitoBE.NumCorrelativo
         Dim RutaArchivoComprobanteXML As String = RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo
-        Dim t As New XmlTextWriter(RutaArchivoComprobanteXML, Encoding.GetEncoding("ISO-8859-1"))
+        Using t As New XmlTextWriter(RutaArchivoComprobanteXML, Encoding.GetEncoding("ISO-8859-1"))
         With t
             ' False writes standalone="no" in the declaration.
             .WriteStartDocument(False)
@@ -286,7 +286,7 @@ Public Class NotaDebitoDAO
             .WriteAttributeString("schemeID", NotaDebitoBE.CodTipoDocIdentidadAdquiriente)
             .WriteAttributeString("schemeName", "SUNAT:Identificador de Documento de Identidad")
             .WriteAttributeString("schemeAgencyName", "PE:SUNAT")
-            .WriteAttributeString("schemeURI", "urn:pe:gob:sunat:cpe:see: gem:catalogos:catalogo06")
+            .WriteAttributeString("schemeURI", "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo06")
             .WriteString(NotaDebitoBE.NumDocIdentidadAdquiriente)
             .WriteEndElement()
             .WriteStartElement("cac:TaxScheme")
@@ -375,10 +375,9 @@ Public Class NotaDebitoDAO
                 .WriteAttributeString("unitCode", ItemLetter.CodUnidadMedida)
                 .WriteAttributeString("unitCodeListID", "UN/ECE rec 20")
                 .WriteAttributeString("unitCodeListAgencyName", "United Nations Economic Commission for Europe")
-                ' Unlike the amounts, the quantity uses "N2" with the thread culture, which
-                ' adds group separators. For example, 1234.5 is written with a thousands
-                ' separator before "234.50".
-                .WriteString(Decimal.Parse(ItemLetter.Cantidad).ToString("N2"))
+                ' Like the amounts, the quantity has two decimals and no group separator, so
+                ' 1234.5 is written "1234.50".
+                .WriteString(Decimal.Parse(ItemLetter.Cantidad).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cbc:LineExtensionAmount")
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
@@ -473,6 +472,7 @@ Public Class NotaDebitoDAO
             .Close()
             .Dispose()
         End With
+        End Using
 
         ' This rewrites the whole file so that each "iso-8859-1", including any inside the
         ' content, becomes upper case. It must finish before signing, because any change to a
@@ -953,6 +953,7 @@ Public Class NotaDebitoDAO
                 Case XmlNodeType.EndElement
             End Select
         Loop
+        reader.Close()
 
         Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim cms As New SqlCommand

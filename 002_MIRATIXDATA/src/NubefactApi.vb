@@ -20,8 +20,8 @@ Public Class NubefactApi
 
     Dim apiTokenUrl As String = ConexionDAO.GetUrlApiNubefactGRE()
     ''' <summary>
-    ''' Any exception is swallowed, so callers get a TokenResult whose access_token may be empty and
-    ''' must check it.
+    ''' Any exception or empty reply is swallowed, so callers get a TokenResult whose access_token
+    ''' may be empty and must check it.
     ''' </summary>
     Public Function GetToken() As TokenResult
         Dim tokenResult = New TokenResult
@@ -44,7 +44,7 @@ Public Class NubefactApi
 
             Dim response As RestResponse = client.Execute(request)
 
-            tokenResult = JsonConvert.DeserializeObject(Of TokenResult)(response.Content)
+            tokenResult = If(JsonConvert.DeserializeObject(Of TokenResult)(response.Content), tokenResult)
 
         Catch ex As Exception
 
@@ -55,7 +55,7 @@ Public Class NubefactApi
 
     ''' <summary>
     ''' The token fetch, zip read and hash run outside the Try. A missing zip file reaches the
-    ''' caller as an exception; send errors do not.
+    ''' caller as an exception, and so do send errors, which the Catch rethrows.
     ''' </summary>
     Public Function EnviarGRE(ByVal GuiaTransportistaBE As GuiaTransportistaBE) As ResultEnvioGRE
         Dim tokenResult = GetToken()
@@ -104,13 +104,12 @@ Public Class NubefactApi
             ' The ticket is saved only when the reply carries one. An error reply still returns
             ' its parsed body without touching the database.
             If GREResult.numTicket IsNot Nothing Then
-                ' If this update throws, the Catch below swallows it. The returned result can then
-                ' hold a ticket that was never stored.
+                ' If this update throws, the Catch below rethrows it.
                 UpdateNroTicket(GuiaTransportistaBE.IdGuiaTransportista, GREResult.numTicket, GREResult.fecRecepcion)
             End If
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return GREResult
@@ -155,8 +154,8 @@ Public Class NubefactApi
     End Function
 
     ''' <summary>
-    ''' Reads the ticket saved by EnviarGRE, so it must run after a successful send. Failures return
-    ''' an empty StatusGRE.
+    ''' Reads the ticket saved by EnviarGRE, so it must run after a successful send. Failures are
+    ''' rethrown.
     ''' </summary>
     Public Function GetStatusGRE(ByVal idGuiaTransportista As Int32) As StatusGRE
         Dim result = New StatusGRE
@@ -180,7 +179,7 @@ Public Class NubefactApi
             result = responseBody
 
         Catch ex As Exception
-
+            Throw ex
         End Try
 
         Return result

@@ -494,6 +494,7 @@ Public Class RetencionDAO
                 Case XmlNodeType.EndElement
             End Select
         Loop
+        xmlreader.Close()
 
         ' Response code "0" gives state 3. Any other code, including none found in the file,
         ' gives 4.

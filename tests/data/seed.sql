@@ -15,6 +15,7 @@ INSERT INTO MIRATIX_DATA.miratix_proveedor_electronico (IdProveedor, DesProveedo
 UPDATE MIRATIX_DATA.miratix_guia_remision SET RazonSocialDestinatario = 'COMERCIAL MUÑOZ & HIJOS S.A.C.' WHERE IdGuiaRemision = 1;
 UPDATE MIRATIX_DATA.miratix_guia_remision SET RazonSocialDestinatario = 'JOSÉ ÑAHUI QUISPE' WHERE IdGuiaRemision = 2;
 UPDATE MIRATIX_DATA.miratix_guia_transportista SET RazonSocialDestinatario = 'FERRETERÍA SÁNCHEZ E.I.R.L.';
+UPDATE MIRATIX_DATA.miratix_guia_transportista_detalle SET IdBienNormalizado = 1 WHERE IdGuiaTransportistaDetalle = 2;
 
 -- Debit notes (08) on invoice F001-00000123, IGV 18%.
 INSERT INTO MIRATIX_DATA.miratix_nota_debito
@@ -58,8 +59,8 @@ INSERT INTO MIRATIX_DATA.miratix_nota_debito_detalle
 VALUES
   (1, 1, 1, 'ZZ', 1.00, 'SRV-INT', 'INTERESES MORATORIOS DEL 01/11/2026 AL 30/11/2026', '01',
    100.00, 118.00, '10', '1000', 'VAT', 'IGV', 18.00, 18.00, '2000', 'EXC', 'ISC', NULL, 0.00, 0.00, 100.00, 118.00, 0.00),
-  (2, 1, 2, 'NIU', 2.00, 'SRV-GAS', 'GASTOS ADMINISTRATIVOS DE COBRANZA', '01',
-   25.00, 29.50, '10', '1000', 'VAT', 'IGV', 4.50, 9.00, '2000', 'EXC', 'ISC', NULL, 0.00, 0.00, 50.00, 59.00, 0.00),
+  (2, 1, 2, 'NIU', 1000.00, 'SRV-GAS', 'GASTOS ADMINISTRATIVOS DE COBRANZA', '01',
+   0.05, 0.06, '10', '1000', 'VAT', 'IGV', 0.01, 9.00, '2000', 'EXC', 'ISC', NULL, 0.00, 0.00, 50.00, 59.00, 0.00),
   (3, 2, 1, 'NIU', 10.00, 'PRD-0001', 'AJUSTE DE PRECIO CEMENTO PORTLAND TIPO I', '01',
    20.00, 23.60, '10', '1000', 'VAT', 'IGV', 3.60, 36.00, '2000', 'EXC', 'ISC', NULL, 0.00, 0.00, 200.00, 236.00, 0.00),
   (4, 2, 2, 'KGM', 40.00, 'PRD-0002', 'AJUSTE DE PRECIO FIERRO CORRUGADO 1/2"', '01',
