@@ -60,13 +60,14 @@ Public Class DocumentosTests
         Assert.Contains("20500000003", Ids(doc, "DeliveryCustomerParty"))
         Assert.Equal("COMERCIAL MUÑOZ & HIJOS S.A.C.", Nombre(doc, "DeliveryCustomerParty"))
         ' Public transport: the carrier's legal name, in both builders.
-        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", doc.Descendants(cac + "CarrierParty").Descendants(cbc + "RegistrationName").Single().Value)
+        Dim transportista = Function(d As XDocument) d.Descendants(cac + "CarrierParty").Descendants(cbc + "RegistrationName").Single().Value
+        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", transportista(doc))
         ZipConElFirmado(dao.ZipXML(1), be.ArchivoXml)
         Assert.Equal({"PRD-0001", "PRD-0002"}, doc.Root.Elements(cac + "DespatchLine").Select(Function(l) l.Descendants(cac + "SellersItemIdentification").First().Value))
         ' Motive 01: no related document block.
         Assert.Null(doc.Root.Element(cac + "AdditionalDocumentReference"))
         dao.xCreateFileXML21(1)
-        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", XDocument.Load(be.ArchivoXml).Descendants(cac + "CarrierParty").Descendants(cbc + "RegistrationName").Single().Value)
+        Assert.Equal("TRANSPORTES RAPIDOS DEL CENTRO S.A.C.", transportista(XDocument.Load(be.ArchivoXml)))
     End Sub
 
     <Fact>
