@@ -1280,50 +1280,50 @@ Public Class GuiaRemisionDAO
         ' Elements are matched by their full prefixed name, so a response that uses a prefix other
         ' than "cbc" matches nothing and leaves all three values empty. The file is read from
         ' RutaRespuestaSunatXML, so SaveRutaArchivoCdrXML must have stored that path first.
-        Dim reader As New XmlTextReader(GuiaRemisionBE.RutaRespuestaSunatXML)
-        ' No external resources or entities are fetched while the response is read.
-        reader.XmlResolver = Nothing
+        Using reader As New XmlTextReader(GuiaRemisionBE.RutaRespuestaSunatXML)
+            ' No external resources or entities are fetched while the response is read.
+            reader.XmlResolver = Nothing
 
-        While reader.Read
+            While reader.Read
 
-            Nodo = reader.Name
+                Nodo = reader.Name
 
-            Select Case reader.NodeType
+                Select Case reader.NodeType
 
-                Case XmlNodeType.Element
+                    Case XmlNodeType.Element
 
-                    'Obtener el codigo de respuesta
-                    If reader.Name = "cbc:ResponseCode" Then
-                        ' Read moves to the element's first child. For
-                        ' "<cbc:ResponseCode>0</cbc:ResponseCode>" the value is "0". An empty
-                        ' element moves to its EndElement and yields "". When an element repeats,
-                        ' the last occurrence wins.
-                        reader.Read()
-                        ResponseCode = reader.Value
-                    End If
+                        'Obtener el codigo de respuesta
+                        If reader.Name = "cbc:ResponseCode" Then
+                            ' Read moves to the element's first child. For
+                            ' "<cbc:ResponseCode>0</cbc:ResponseCode>" the value is "0". An empty
+                            ' element moves to its EndElement and yields "". When an element repeats,
+                            ' the last occurrence wins.
+                            reader.Read()
+                            ResponseCode = reader.Value
+                        End If
 
-                    'Obtener el numero del comprobante
-                    If reader.Name = "cbc:ReferenceID" Then
-                        reader.Read()
-                        ReferenceID = reader.Value 'Nro de Factura Electronica  
-                    End If
+                        'Obtener el numero del comprobante
+                        If reader.Name = "cbc:ReferenceID" Then
+                            reader.Read()
+                            ReferenceID = reader.Value 'Nro de Factura Electronica  
+                        End If
 
-                    'Obtener la descripcion del comprobante
-                    If reader.Name = "cbc:Description" Then
-                        reader.Read()
-                        Description = reader.Value
-                    End If
+                        'Obtener la descripcion del comprobante
+                        If reader.Name = "cbc:Description" Then
+                            reader.Read()
+                            Description = reader.Value
+                        End If
 
-                    If reader.HasAttributes Then
-                        While reader.MoveToNextAttribute
-                        End While
-                    End If
-                Case XmlNodeType.Text
-                Case XmlNodeType.EndElement
-            End Select
+                        If reader.HasAttributes Then
+                            While reader.MoveToNextAttribute
+                            End While
+                        End If
+                    Case XmlNodeType.Text
+                    Case XmlNodeType.EndElement
+                End Select
 
-        End While
-        reader.Close()
+            End While
+        End Using
 
         Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim cmd As New SqlCommand

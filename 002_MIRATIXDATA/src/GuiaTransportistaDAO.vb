@@ -1284,54 +1284,54 @@ Public Class GuiaTransportistaDAO
 
         GuiaTransportistaBE = GetByID(idGuiaTransportista)
 
-        Dim lectorXml As XmlTextReader = New XmlTextReader(GuiaTransportistaBE.RutaRespuestaSunatXML)
-        ' A DTD in the response makes the reader throw instead of processing it.
-        lectorXml.DtdProcessing = DtdProcessing.Prohibit
+        Using lectorXml As XmlTextReader = New XmlTextReader(GuiaTransportistaBE.RutaRespuestaSunatXML)
+            ' A DTD in the response makes the reader throw instead of processing it.
+            lectorXml.DtdProcessing = DtdProcessing.Prohibit
 
-        While (lectorXml.Read())
-            Nodo = lectorXml.Name
+            While (lectorXml.Read())
+                Nodo = lectorXml.Name
 
-            Select Case lectorXml.NodeType
+                Select Case lectorXml.NodeType
 
 
-                Case XmlNodeType.Element
-                    ' Matching is on the prefixed name, so it depends on the response using the
-                    ' "cbc" prefix. When an element occurs more than once, the last value wins.
-                    If lectorXml.Name = "cbc:ResponseCode" Then
+                    Case XmlNodeType.Element
+                        ' Matching is on the prefixed name, so it depends on the response using the
+                        ' "cbc" prefix. When an element occurs more than once, the last value wins.
+                        If lectorXml.Name = "cbc:ResponseCode" Then
 
-                        ' Read moves to the element's text. For an empty element, the value is
-                        ' taken from whatever node follows.
-                        lectorXml.Read()
-                        codigoRespuesta = lectorXml.Value
+                            ' Read moves to the element's text. For an empty element, the value is
+                            ' taken from whatever node follows.
+                            lectorXml.Read()
+                            codigoRespuesta = lectorXml.Value
 
-                    End If
+                        End If
 
-                    If lectorXml.Name = "cbc:ReferenceID" Then
+                        If lectorXml.Name = "cbc:ReferenceID" Then
 
-                        lectorXml.Read()
-                        ID = lectorXml.Value
+                            lectorXml.Read()
+                            ID = lectorXml.Value
 
-                    End If
-                    If lectorXml.Name = "cbc:Description" Then
+                        End If
+                        If lectorXml.Name = "cbc:Description" Then
 
-                        lectorXml.Read()
-                        Descripcion = lectorXml.Value
+                            lectorXml.Read()
+                            Descripcion = lectorXml.Value
 
-                    End If
+                        End If
 
-                    If lectorXml.HasAttributes Then
-                        While lectorXml.MoveToNextAttribute
-                        End While
-                    End If
+                        If lectorXml.HasAttributes Then
+                            While lectorXml.MoveToNextAttribute
+                            End While
+                        End If
 
-                Case XmlNodeType.Text
+                    Case XmlNodeType.Text
 
-                Case XmlNodeType.EndElement
+                    Case XmlNodeType.EndElement
 
-            End Select
+                End Select
 
-        End While
-        lectorXml.Close()
+            End While
+        End Using
 
         Dim cnBD As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim sqlComm As New SqlCommand

@@ -919,41 +919,41 @@ Public Class NotaDebitoDAO
 
         ' This reads the response path stored by SaveRutaArchivoCdrXML, so the file must
         ' already exist there.
-        Dim reader As New XmlTextReader(NotaDebitoBE.RutaRespuestaSunatXML)
-        ' DTDs in the response are skipped rather than processed.
-        reader.DtdProcessing = DtdProcessing.Ignore
+        Using reader As New XmlTextReader(NotaDebitoBE.RutaRespuestaSunatXML)
+            ' DTDs in the response are skipped rather than processed.
+            reader.DtdProcessing = DtdProcessing.Ignore
 
-        Do While reader.Read
-            currentField = reader.Name
-            Select Case reader.NodeType
-                Case XmlNodeType.Element
-                    ' Names are compared together with their prefix, so only elements written
-                    ' exactly as "cbc:..." match. The value taken is that of the node right
-                    ' after the start tag. When a name appears more than once, the last
-                    ' occurrence wins.
-                    If reader.Name = "cbc:ResponseCode" Then
-                        reader.Read()
-                        codigoRespuesta = reader.Value
-                    End If
-                    If reader.Name = "cbc:ReferenceID" Then
-                        reader.Read()
-                        id_Referencia = reader.Value
-                    End If
-                    If reader.Name = "cbc:Description" Then
-                        reader.Read()
-                        observacion = reader.Value
-                    End If
-                    ' MoveToNextAttribute leaves the reader on the last attribute, and the
-                    ' next Read continues from the element's content.
-                    If (reader.HasAttributes) Then
-                        Do While reader.MoveToNextAttribute
-                        Loop
-                    End If
-                Case XmlNodeType.Text
-                Case XmlNodeType.EndElement
-            End Select
-        Loop
-        reader.Close()
+            Do While reader.Read
+                currentField = reader.Name
+                Select Case reader.NodeType
+                    Case XmlNodeType.Element
+                        ' Names are compared together with their prefix, so only elements written
+                        ' exactly as "cbc:..." match. The value taken is that of the node right
+                        ' after the start tag. When a name appears more than once, the last
+                        ' occurrence wins.
+                        If reader.Name = "cbc:ResponseCode" Then
+                            reader.Read()
+                            codigoRespuesta = reader.Value
+                        End If
+                        If reader.Name = "cbc:ReferenceID" Then
+                            reader.Read()
+                            id_Referencia = reader.Value
+                        End If
+                        If reader.Name = "cbc:Description" Then
+                            reader.Read()
+                            observacion = reader.Value
+                        End If
+                        ' MoveToNextAttribute leaves the reader on the last attribute, and the
+                        ' next Read continues from the element's content.
+                        If (reader.HasAttributes) Then
+                            Do While reader.MoveToNextAttribute
+                            Loop
+                        End If
+                    Case XmlNodeType.Text
+                    Case XmlNodeType.EndElement
+                End Select
+            Loop
+        End Using
 
         Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes)
         Dim cms As New SqlCommand

@@ -461,40 +461,40 @@ Public Class RetencionDAO
 
         Dim NombreArchivoXML = GetById(idRetencion).XmlNombreArchivoCDR
 
-        Dim xmlreader As XmlTextReader = New XmlTextReader(NombreArchivoXML)
-        ' DTDs and external entities in the response are not resolved while reading.
-        xmlreader.XmlResolver = Nothing
-        'Leemos
-        Do While (xmlreader.Read())
-            campo = xmlreader.Name
-            Select Case xmlreader.NodeType
-                Case XmlNodeType.Element
-                    ' Names are compared with the literal "cbc:" prefix, so the same element
-                    ' under another prefix is not matched.
-                    If (xmlreader.Name = "cbc:ResponseCode") Then
-                        ' Read moves to the node right after the start tag. The value is only
-                        ' the element's text when that text follows directly; an empty element
-                        ' yields the next node's value.
-                        xmlreader.Read()
-                        ResponseCode = xmlreader.Value
-                    End If
-                    If (xmlreader.Name = "cbc:ReferenceID") Then
-                        xmlreader.Read()
-                        ReferenceID = xmlreader.Value
-                    End If
-                    If (xmlreader.Name = "cbc:Description") Then
-                        xmlreader.Read()
-                        descripcion = xmlreader.Value
-                    End If
-                    If xmlreader.HasAttributes = True Then
-                        While (xmlreader.MoveToNextAttribute())
-                        End While
-                    End If
-                Case XmlNodeType.Text
-                Case XmlNodeType.EndElement
-            End Select
-        Loop
-        xmlreader.Close()
+        Using xmlreader As XmlTextReader = New XmlTextReader(NombreArchivoXML)
+            ' DTDs and external entities in the response are not resolved while reading.
+            xmlreader.XmlResolver = Nothing
+            'Leemos
+            Do While (xmlreader.Read())
+                campo = xmlreader.Name
+                Select Case xmlreader.NodeType
+                    Case XmlNodeType.Element
+                        ' Names are compared with the literal "cbc:" prefix, so the same element
+                        ' under another prefix is not matched.
+                        If (xmlreader.Name = "cbc:ResponseCode") Then
+                            ' Read moves to the node right after the start tag. The value is only
+                            ' the element's text when that text follows directly; an empty element
+                            ' yields the next node's value.
+                            xmlreader.Read()
+                            ResponseCode = xmlreader.Value
+                        End If
+                        If (xmlreader.Name = "cbc:ReferenceID") Then
+                            xmlreader.Read()
+                            ReferenceID = xmlreader.Value
+                        End If
+                        If (xmlreader.Name = "cbc:Description") Then
+                            xmlreader.Read()
+                            descripcion = xmlreader.Value
+                        End If
+                        If xmlreader.HasAttributes = True Then
+                            While (xmlreader.MoveToNextAttribute())
+                            End While
+                        End If
+                    Case XmlNodeType.Text
+                    Case XmlNodeType.EndElement
+                End Select
+            Loop
+        End Using
 
         ' Response code "0" gives state 3. Any other code, including none found in the file,
         ' gives 4.
