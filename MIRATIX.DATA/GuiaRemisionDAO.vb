@@ -303,7 +303,7 @@ Public Class GuiaRemisionDAO
             ' runs first so that conversion cannot throw. For example, "3" is written, "0", "-1",
             ' "" and "abc" are left out, and "2.5" passes and is written as "2.5". The whole check
             ' applies only when the motive is "08".
-            If IsNumeric(GuiaRemisionBE.TotalBultos) AndAlso CType(GuiaRemisionBE.TotalBultos > 0, Boolean) Then
+            If IsNumeric(GuiaRemisionBE.TotalBultos) AndAlso GuiaRemisionBE.TotalBultos > 0 Then
                 writer.WriteElementString("cbc:TotalTransportHandlingUnitQuantity", GuiaRemisionBE.TotalBultos)
             End If
         End If
@@ -906,8 +906,8 @@ Public Class GuiaRemisionDAO
                     BE.FechaHoraSunat = dr.ReadNullAsEmptyDate("FechaHoraSunat")
                     BE.FechaHoraWeb = dr.ReadNullAsEmptyDate("FechaHoraWeb")
                     BE.FechaRegistro = dr.ReadNullAsEmptyDate("FechaRegistro")
-                    BE.SerieComprobante = dr.ReadNullAsEmptyString("NumCorrelativo").ToString.Substring(0, 4)
-                    BE.NumeroComprobante = Convert.ToInt32(dr.ReadNullAsEmptyString("NumCorrelativo").ToString.Substring(5, 8))
+                    BE.SerieComprobante = dr.ReadNullAsEmptyString("NumCorrelativo").Substring(0, 4)
+                    BE.NumeroComprobante = Convert.ToInt32(dr.ReadNullAsEmptyString("NumCorrelativo").Substring(5, 8))
                     BE.NombreConductor = dr.ReadNullAsEmptyString("NombreConductor")
                     BE.NroLicenciaConductor = dr.ReadNullAsEmptyString("NroLicenciaConductor")
                     BE.NroTicket = dr.ReadNullAsEmptyString("NroTicket")
@@ -1095,20 +1095,21 @@ Public Class GuiaRemisionDAO
         cmd.CommandType = CommandType.StoredProcedure
         cmd.CommandText = "miratix_comprobante_web_ins"
 
-        Dim ps As SqlParameterCollection = cmd.Parameters
-        ps.Add("@IDComprobanteWeb", SqlDbType.Int).Direction = ParameterDirection.Output
-        ps.Add("@IDComprobante", SqlDbType.Int).Value = BE.IdGuiaRemision
-        ps.Add("@Tipo", SqlDbType.Char, 2).Value = BE.CodTipoDocumentoSunat
-        ps.Add("@NumeroRUC", SqlDbType.VarChar, 15).Value = EmisorBE.NumeroRUC
-        ps.Add("@NumeroCorrelativo", SqlDbType.VarChar, 20).Value = BE.NumCorrelativo
-        ps.Add("@FechaEmision", SqlDbType.VarChar, 10).Value = BE.FecEmision
-        ' The amount is fixed at zero for guides.
-        ps.Add("@Importe", SqlDbType.Decimal).Value = 0.0
-        ps.Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = (RutaCloud & Path.GetFileName(BE.RutaComprobantePDF))
-        ps.Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = (RutaCloud & Path.GetFileName(BE.RutaComprobanteXML))
-        ' The registration time is the local machine time.
-        ps.Add("@FechaRegistro", SqlDbType.DateTime).Value = Date.Now
-        ps.Add("@CodLocal", SqlDbType.VarChar, 10).Value = EmisorBE.CodigoLocal
+        With cmd.Parameters
+            .Add("@IDComprobanteWeb", SqlDbType.Int).Direction = ParameterDirection.Output
+            .Add("@IDComprobante", SqlDbType.Int).Value = BE.IdGuiaRemision
+            .Add("@Tipo", SqlDbType.Char, 2).Value = BE.CodTipoDocumentoSunat
+            .Add("@NumeroRUC", SqlDbType.VarChar, 15).Value = EmisorBE.NumeroRUC
+            .Add("@NumeroCorrelativo", SqlDbType.VarChar, 20).Value = BE.NumCorrelativo
+            .Add("@FechaEmision", SqlDbType.VarChar, 10).Value = BE.FecEmision
+            ' The amount is fixed at zero for guides.
+            .Add("@Importe", SqlDbType.Decimal).Value = 0.0
+            .Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = RutaCloud & Path.GetFileName(BE.RutaComprobantePDF)
+            .Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = RutaCloud & Path.GetFileName(BE.RutaComprobanteXML)
+            ' The registration time is the local machine time.
+            .Add("@FechaRegistro", SqlDbType.DateTime).Value = Date.Now
+            .Add("@CodLocal", SqlDbType.VarChar, 10).Value = EmisorBE.CodigoLocal
+        End With
 
         Try
 
@@ -1562,7 +1563,7 @@ Public Class GuiaRemisionDAO
             ' The SHA-256 of the same bytes that are Base64-encoded above is written as lowercase
             ' hex, two characters per byte. A 32-byte digest gives 64 characters, and a byte of
             ' 0x0A gives "0a".
-            hash = String.Concat(hashBytes.[Select](Function(x) x.ToString("x2")))
+            hash = String.Concat(hashBytes.Select(Function(x) x.ToString("x2")))
         End Using
 
         Dim tokenid As String = EmisorBE.TokenId
@@ -1624,7 +1625,7 @@ Public Class GuiaRemisionDAO
             Dim client As HttpClient = New HttpClient()
 
             ' The ticket comes from GetByID. With no stored ticket, the URL ends in "/envios/".
-            Dim request = New HttpRequestMessage(HttpMethod.[Get], String.Format("{0}/v1/contribuyente/gem/comprobantes/envios/{1}", ConexionDAO.GetUrlApiSunatGRE(), GRBE.NroTicket))
+            Dim request = New HttpRequestMessage(HttpMethod.Get, String.Format("{0}/v1/contribuyente/gem/comprobantes/envios/{1}", ConexionDAO.GetUrlApiSunatGRE(), GRBE.NroTicket))
 
             request.Headers.Add("Authorization", String.Format("Bearer {0}", EmisorBE.TokenId))
 

@@ -220,10 +220,10 @@ Public Class GuiaTransportistaDAO
                         .FechaHoraWeb = drLector.ReadNullAsEmptyDate("FechaHoraWeb")
                         .FechaRegistro = drLector.ReadNullAsEmptyDate("FechaRegistro").Value
                         '''' Datos gestion
-                        .SerieComprobante = drLector.ReadNullAsEmptyString("NumCorrelativo").ToString.Substring(0, 4)
+                        .SerieComprobante = drLector.ReadNullAsEmptyString("NumCorrelativo").Substring(0, 4)
                         ' Characters 6 to 13 are parsed as Int32, so leading zeros are dropped and
                         ' a non-digit there throws.
-                        .NumeroComprobante = Convert.ToInt32(drLector.ReadNullAsEmptyString("NumCorrelativo").ToString.Substring(5, 8))
+                        .NumeroComprobante = Convert.ToInt32(drLector.ReadNullAsEmptyString("NumCorrelativo").Substring(5, 8))
                         '''' Datos GRE Electronica
                         .NroTicket = drLector.ReadNullAsEmptyString("NroTicket")
                         .FechaHoraTicket = drLector.ReadNullAsEmptyDate("FechaHoraTicket")

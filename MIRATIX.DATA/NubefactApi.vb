@@ -95,7 +95,7 @@ Public Class NubefactApi
             Dim sunatClient = New RestSharp.RestClient(apiUrl)
             Dim sunatRequestToken = New RestRequest(String.Format("/v1/contribuyente/gem/comprobantes/{0}", xmlName), Method.POST)
 
-            sunatRequestToken.AddHeader("Authorization", String.Format("Bearer {0}", (token)))
+            sunatRequestToken.AddHeader("Authorization", String.Format("Bearer {0}", token))
             sunatRequestToken.AddParameter("application/json", json, ParameterType.RequestBody)
             Dim response As RestResponse = sunatClient.Execute(sunatRequestToken)
             result = response.Content
@@ -168,7 +168,7 @@ Public Class NubefactApi
         Dim token As String = tokenResult.access_token
         Try
             Dim requestAccess = New HttpClient
-            Dim requestMessage = New HttpRequestMessage(HttpMethod.[Get], $"{ConexionDAO.GetUrlApiNubefactGRE()}/v1/contribuyente/gem/comprobantes/envios/{nc.NroTicket}")
+            Dim requestMessage = New HttpRequestMessage(HttpMethod.Get, $"{ConexionDAO.GetUrlApiNubefactGRE()}/v1/contribuyente/gem/comprobantes/envios/{nc.NroTicket}")
 
             requestMessage.Headers.Add("Authorization", $"Bearer {token}")
             ' Blocks on .Result, so this call waits synchronously for the HTTP reply.

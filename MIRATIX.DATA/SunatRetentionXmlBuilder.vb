@@ -398,7 +398,7 @@ Public Class SunatRetentionXmlBuilder
     Private Function MapToHeader(be As RetencionBE) As RetentionHeader
         ' Signature ids are set to the same values as the class defaults, so the URI link
         ' still holds.
-        Dim hdr As New SunatRetentionXmlBuilder.RetentionHeader With {
+        Dim hdr As New RetentionHeader With {
         .SerieNumero = be.SerieNumero,
         .IssueDate = be.FechaEmision,
         .RetentionSystemCode = be.RegimenRetencionCodigo,
@@ -412,7 +412,7 @@ Public Class SunatRetentionXmlBuilder
     }
 
         ' Emisor
-        hdr.Agent = New SunatRetentionXmlBuilder.Party With {
+        hdr.Agent = New Party With {
         .Ruc = be.EmisorRuc,
         .RazonSocial = be.EmisorRazonSocial,
         .NombreComercial = NullIfEmpty(be.EmisorNombreComercial),
@@ -426,7 +426,7 @@ Public Class SunatRetentionXmlBuilder
     }
 
         ' Receptor (Proveedor)
-        hdr.Receiver = New SunatRetentionXmlBuilder.Party With {
+        hdr.Receiver = New Party With {
         .Ruc = be.ProveedorRuc,
         .RazonSocial = be.ProveedorRazonSocial,
         .NombreComercial = NullIfEmpty(be.ProveedorNombreComercial),
@@ -450,8 +450,8 @@ Public Class SunatRetentionXmlBuilder
         Return hdr
     End Function
 
-    Private Function MapToLine(it As RetencionItemBE) As SunatRetentionXmlBuilder.RetentionDocumentLine
-        Dim line As New SunatRetentionXmlBuilder.RetentionDocumentLine With {
+    Private Function MapToLine(it As RetencionItemBE) As RetentionDocumentLine
+        Dim line As New RetentionDocumentLine With {
     .DocumentTypeCode = it.DocRelTipoCodigo,
     .DocumentId = it.DocRelNumero,
     .DocumentIssueDate = it.DocRelFechaEmision,
@@ -470,7 +470,7 @@ Public Class SunatRetentionXmlBuilder
         If Not String.Equals(it.DocRelMoneda, "PEN", StringComparison.OrdinalIgnoreCase) Then
             ' Built under the same test as BuildRetentionDocumentReference, so every non-PEN
             ' line has a rate object, even when TcMonedaOrigen or TcFactor are empty.
-            line.ExchangeRate = New SunatRetentionXmlBuilder.ExchangeRateInfo With {
+            line.ExchangeRate = New ExchangeRateInfo With {
             .SourceCurrencyCode = it.TcMonedaOrigen,
             .TargetCurrencyCode = If(String.IsNullOrWhiteSpace(it.TcMonedaDestino), "PEN", it.TcMonedaDestino),
             .CalculationRate = it.TcFactor,
