@@ -1568,7 +1568,7 @@ Public Class GuiaRemisionDAO
 
         Dim tokenid As String = EmisorBE.TokenId
         ' The base address is the UrlApiSunatGRE setting, which GetStatusGRE uses as well.
-        Dim clientid As String = ConexionDAO.GetUrlApiSunatGRE()
+        Dim urlSunat As String = ConexionDAO.GetUrlApiSunatGRE()
 
         Dim obj As New With {
             .archivo = New With {
@@ -1581,7 +1581,7 @@ Public Class GuiaRemisionDAO
         ' A failure inside this block is rethrown, so it reaches the caller like the file read above.
         Try
             Dim JsonBE As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
-            Dim client = New RestClient(clientid)
+            Dim client = New RestClient(urlSunat)
             ' The path segment is the XML file name without extension, in the form
             ' RUC-type-series-number built in CreateFileXML21. The same name plus ".zip" goes in
             ' nomArchivo.

@@ -320,17 +320,17 @@ Public Class GuiaTransportistaDAO
         GuiaTransportistaBE = GetByID(idGuiaTransportista)
 
         Dim RutaCarpeta As String = SistemaDAO.GetRutaCarpetaSUNAT(EmisorBE, GuiaTransportistaBE.FechaEmision)
-        Dim Temporal As String = String.Empty
-        Dim Extencion As String = ".xml"
+        Dim NombreArchivo As String = String.Empty
+        Dim Extension As String = ".xml"
         ' The file name is RUC, type and correlative, for example
         ' "20123456789-31-T001-00000123.xml". RutaCarpeta must end with a separator, since the two
         ' are joined without one.
-        Temporal = EmisorBE.NumeroRUC
-        Temporal &= "-" & GuiaTransportistaBE.CodTipoDocumentoSunat & "-" & GuiaTransportistaBE.NumCorrelativo
+        NombreArchivo = EmisorBE.NumeroRUC
+        NombreArchivo &= "-" & GuiaTransportistaBE.CodTipoDocumentoSunat & "-" & GuiaTransportistaBE.NumCorrelativo
 
         'XmlTextWriter contiene métodos que permiten escribir datos XML.
         'Creamos un objeto de esta clase.
-        Dim objEscritor As New XmlTextWriter(RutaCarpeta & Temporal & Extencion, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+        Dim objEscritor As New XmlTextWriter(RutaCarpeta & NombreArchivo & Extension, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
         ' False adds standalone="no" to the declaration.
         objEscritor.WriteStartDocument(False)
@@ -1073,20 +1073,20 @@ Public Class GuiaTransportistaDAO
         objEscritor.Close()
         objEscritor.Dispose()
 
-        Dim archivoXML As String = File.ReadAllText(RutaCarpeta & Temporal & Extencion, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+        Dim archivoXML As String = File.ReadAllText(RutaCarpeta & NombreArchivo & Extension, System.Text.Encoding.GetEncoding("ISO-8859-1"))
         ' The replace acts on the whole text, not only the declaration, so any other occurrence of
         ' that lower-case name in the data changes too.
         archivoXML = archivoXML.Replace("iso-8859-1", "ISO-8859-1")
-        File.WriteAllText(RutaCarpeta & Temporal & Extencion, archivoXML, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+        File.WriteAllText(RutaCarpeta & NombreArchivo & Extension, archivoXML, System.Text.Encoding.GetEncoding("ISO-8859-1"))
 
         ' The path is stored and the state reset to PendienteEnvio before signing. A signing
         ' failure therefore leaves the record pointing at an unsigned file.
-        SaveRutaArchivoXML(idGuiaTransportista, RutaCarpeta & Temporal & Extencion)
+        SaveRutaArchivoXML(idGuiaTransportista, RutaCarpeta & NombreArchivo & Extension)
 
         Dim FirmaXMLDAO As New FirmaXMLDAO
         ' Signing receives the path of the final rewritten file. Nothing may change that file
         ' after this call, or the signed content no longer matches.
-        FirmaXMLDAO.Create(EmisorBE, RutaCarpeta & Temporal & Extencion, GuiaTransportistaBE.CodTipoDocumentoSunat)
+        FirmaXMLDAO.Create(EmisorBE, RutaCarpeta & NombreArchivo & Extension, GuiaTransportistaBE.CodTipoDocumentoSunat)
 
     End Sub
 
@@ -1552,7 +1552,7 @@ Public Class GuiaTransportistaDAO
         Dim contentFile = File.ReadAllBytes(rutaZip)
         ' Base64 grows the size by a third. For example, a 3,000-byte zip becomes 4,000
         ' characters.
-        Dim archivogzip = Convert.ToBase64String(contentFile)
+        Dim archivoBase64 = Convert.ToBase64String(contentFile)
         Dim hashString As String = ""
 
         Using algorithm As SHA256 = SHA256.Create()
@@ -1568,7 +1568,7 @@ Public Class GuiaTransportistaDAO
         Dim model = New With {
             .archivo = New With {
                 .nomArchivo = String.Format("{0}.zip", nombreArchivoZip),
-                .arcGreZip = archivogzip,
+                .arcGreZip = archivoBase64,
                 .hashZip = hashString
             }
         }

@@ -70,8 +70,8 @@ Public Class NotaDebitoDAO
         ' name is later used for the ZIP, the PDF and the "R-" response file.
         VarNombreArchivo = VarNombreArchivo & "-" & NotaDebitoBE.CodTipoDocumentoSunat & "-" & NotaDebitoBE.NumCorrelativo
         Dim RutaArchivoComprobanteXML As String = RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo
-        Using t As New XmlTextWriter(RutaArchivoComprobanteXML, Encoding.GetEncoding("ISO-8859-1"))
-        With t
+        Using writer As New XmlTextWriter(RutaArchivoComprobanteXML, Encoding.GetEncoding("ISO-8859-1"))
+        With writer
             ' False writes standalone="no" in the declaration.
             .WriteStartDocument(False)
             ' Indented with zero indentation puts each element on its own line with no leading
@@ -329,10 +329,10 @@ Public Class NotaDebitoDAO
             .WriteEndElement()
             .WriteEndElement()
 
-            ' This writes through the same writer t, so its output lands exactly here, between
+            ' This writes through the same writer, so its output lands exactly here, between
             ' the customer party and RequestedMonetaryTotal. UBL schemas fix element order, so
             ' moving this call changes whether the document is valid.
-            DocXML.CreateTaxTotalNotaDebito(t, EmisorBE, NotaDebitoBE)
+            DocXML.CreateTaxTotalNotaDebito(writer, EmisorBE, NotaDebitoBE)
 
             .WriteStartElement("cac:RequestedMonetaryTotal")
             .WriteStartElement("cbc:LineExtensionAmount")
@@ -367,23 +367,23 @@ Public Class NotaDebitoDAO
             ' Line IDs run 1, 2, 3 in the order of Detalle, regardless of NumOrdenItem. An
             ' empty Detalle writes no lines.
             Dim IdDebitLine As Integer = 0
-            For Each ItemLetter As NotaDebitoItem In NotaDebitoBE.Detalle
+            For Each Item As NotaDebitoItem In NotaDebitoBE.Detalle
                 .WriteStartElement("cac:DebitNoteLine")
                 IdDebitLine = IdDebitLine + 1
                 .WriteElementString("cbc:ID", IdDebitLine)
                 .WriteStartElement("cbc:DebitedQuantity")
-                .WriteAttributeString("unitCode", ItemLetter.CodUnidadMedida)
+                .WriteAttributeString("unitCode", Item.CodUnidadMedida)
                 .WriteAttributeString("unitCodeListID", "UN/ECE rec 20")
                 .WriteAttributeString("unitCodeListAgencyName", "United Nations Economic Commission for Europe")
                 ' Like the amounts, the quantity has two decimals and no group separator, so
                 ' 1234.5 is written "1234.50".
-                .WriteString(Decimal.Parse(ItemLetter.Cantidad).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
+                .WriteString(Decimal.Parse(Item.Cantidad).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cbc:LineExtensionAmount")
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
                 ' The line's net value is written both here and as the TaxableAmount of its
                 ' single TaxSubtotal.
-                .WriteString(Decimal.Parse(ItemLetter.TotalValor).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
+                .WriteString(Decimal.Parse(Item.TotalValor).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cac:PricingReference")
                 .WriteStartElement("cac:AlternativeConditionPrice")
@@ -391,13 +391,13 @@ Public Class NotaDebitoDAO
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
                 ' The reference price uses PrecioUnitario, while the Price element at the end
                 ' of the line uses ValorUnitario.
-                .WriteString(Decimal.Parse(ItemLetter.PrecioUnitario).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
+                .WriteString(Decimal.Parse(Item.PrecioUnitario).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cbc:PriceTypeCode")
                 .WriteAttributeString("listURI", "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo16")
                 .WriteAttributeString("listName", "Tipo de Precio")
                 .WriteAttributeString("listAgencyName", "PE:SUNAT")
-                .WriteString(ItemLetter.TipoPrecio)
+                .WriteString(Item.TipoPrecio)
                 .WriteEndElement()
                 .WriteEndElement()
                 .WriteEndElement()
@@ -407,13 +407,13 @@ Public Class NotaDebitoDAO
                 Dim TotalImpuestos As Decimal
                 ' Line tax is IGV plus ISC, e.g. 18.00 + 2.00 = 20.00. The subtotal below
                 ' reports the same sum under the IGV tax scheme.
-                TotalImpuestos = Decimal.Add(Decimal.Parse(ItemLetter.TotalIgv), Decimal.Parse(ItemLetter.TotalIsc))
+                TotalImpuestos = Decimal.Add(Decimal.Parse(Item.TotalIgv), Decimal.Parse(Item.TotalIsc))
                 .WriteString(TotalImpuestos.ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cac:TaxSubtotal")
                 .WriteStartElement("cbc:TaxableAmount")
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
-                .WriteString(Decimal.Parse(ItemLetter.TotalValor).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
+                .WriteString(Decimal.Parse(Item.TotalValor).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteStartElement("cbc:TaxAmount")
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
@@ -433,17 +433,17 @@ Public Class NotaDebitoDAO
                 .WriteAttributeString("listURI", "urn:pe:gob:sunat:cpe:see:gem:catalogos:catalogo07")
                 .WriteAttributeString("listName", "Afectacion del IGV")
                 .WriteAttributeString("listAgencyName", "PE:SUNAT")
-                .WriteString(ItemLetter.TipoAfectacion)
+                .WriteString(Item.TipoAfectacion)
                 .WriteEndElement()
                 .WriteStartElement("cac:TaxScheme")
                 .WriteStartElement("cbc:ID")
                 .WriteAttributeString("schemeAgencyID", "United Nations Economic Commission for Europe")
                 .WriteAttributeString("schemeID", "UN/ECE 5153")
                 .WriteAttributeString("schemeName", "Codigo de tributos")
-                .WriteString(ItemLetter.CodTributoIgv)
+                .WriteString(Item.CodTributoIgv)
                 .WriteEndElement()
-                .WriteElementString("cbc:Name", ItemLetter.NomTributoIgv)
-                .WriteElementString("cbc:TaxTypeCode", ItemLetter.CodTributoInternacionalIgv)
+                .WriteElementString("cbc:Name", Item.NomTributoIgv)
+                .WriteElementString("cbc:TaxTypeCode", Item.CodTributoInternacionalIgv)
                 .WriteEndElement()
                 .WriteEndElement()
                 .WriteEndElement()
@@ -451,17 +451,17 @@ Public Class NotaDebitoDAO
 
                 .WriteStartElement("cac:Item")
                 .WriteStartElement("cbc:Description")
-                .WriteCData(ItemLetter.Descripcion)
+                .WriteCData(Item.Descripcion)
                 .WriteEndElement()
                 .WriteStartElement("cac:SellersItemIdentification")
-                .WriteElementString("cbc:ID", ItemLetter.CodProducto)
+                .WriteElementString("cbc:ID", Item.CodProducto)
                 .WriteEndElement()
                 .WriteEndElement()
 
                 .WriteStartElement("cac:Price")
                 .WriteStartElement("cbc:PriceAmount")
                 .WriteAttributeString("currencyID", NotaDebitoBE.CodMonedaNotaDebito)
-                .WriteString(Decimal.Parse(ItemLetter.ValorUnitario).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
+                .WriteString(Decimal.Parse(Item.ValorUnitario).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture))
                 .WriteEndElement()
                 .WriteEndElement()
                 .WriteEndElement()
@@ -477,17 +477,17 @@ Public Class NotaDebitoDAO
         ' This rewrites the whole file so that each "iso-8859-1", including any inside the
         ' content, becomes upper case. It must finish before signing, because any change to a
         ' signed file invalidates its signature.
-        Dim all As String = File.ReadAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, Encoding.GetEncoding("ISO-8859-1"))
-        all = all.Replace("iso-8859-1", "ISO-8859-1")
-        File.WriteAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, all, Encoding.GetEncoding("ISO-8859-1"))
+        Dim archivoXML As String = File.ReadAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, Encoding.GetEncoding("ISO-8859-1"))
+        archivoXML = archivoXML.Replace("iso-8859-1", "ISO-8859-1")
+        File.WriteAllText(RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, archivoXML, Encoding.GetEncoding("ISO-8859-1"))
 
         ' This stores the path and resets the status to PendienteEnvio before signing, so
         ' regenerating a note always returns it to pending.
         SaveRutaArchivoXML(IdNotaDebito, RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo)
 
-        Dim xMLDAO As New FirmaXMLDAO
+        Dim FirmaXMLDAO As New FirmaXMLDAO
         ' Signing runs last, on the file at the path just stored.
-        xMLDAO.Create(EmisorBE, RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, "08")
+        FirmaXMLDAO.Create(EmisorBE, RutaCarpetaXML & VarNombreArchivo & VarExtensionArchivo, "08")
     End Sub
 
     ''' <summary>
@@ -562,7 +562,7 @@ Public Class NotaDebitoDAO
     ''' </summary>
     ''' <param name="IdNotaDebito">ID del Nota de Debito</param>
     Public Function GetByID(Optional ByVal IdNotaDebito As Integer = 0) As NotaDebitoBE
-        Dim sq1 As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
+        Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
         Dim sqlCmd As New SqlCommand
         Dim sqlReader As SqlDataReader = Nothing
         Dim BE As New NotaDebitoBE
@@ -574,13 +574,13 @@ Public Class NotaDebitoDAO
             IdNotaDebito = Me.IDNotaDebito
         End If
 
-        sqlCmd.Connection = sq1
+        sqlCmd.Connection = cn
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandText = "miratix_nota_debito_get_id"
         sqlCmd.Parameters.Add("@IdNotaDebito", SqlDbType.Int).Value = IdNotaDebito
 
         Try
-            sq1.Open()
+            cn.Open()
             sqlReader = sqlCmd.ExecuteReader
 
             ' The procedure returns two result sets: the header first, then the lines. With no
@@ -707,7 +707,7 @@ Public Class NotaDebitoDAO
             ' type and stack trace are not kept.
             Throw New Exception(ex.Message)
         Finally
-            If sq1.State = ConnectionState.Open Then sq1.Close()
+            If cn.State = ConnectionState.Open Then cn.Close()
         End Try
 
         Return BE
@@ -718,32 +718,32 @@ Public Class NotaDebitoDAO
     ''' </summary>
     ''' <param name="IdNotaDebito">ID del Nota de Debito</param>
     Public Function GetByIDXML(ByVal IdNotaDebito As Integer) As String
-        Dim sq1 As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
+        Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
         Dim sqlCmd As New SqlCommand
         Dim sqlReaderXml As XmlReader = Nothing
         Dim xmlDoc As New XmlDocument
-        Dim xd As String = String.Empty
+        Dim resultado As String = String.Empty
 
-        sqlCmd.Connection = sq1
+        sqlCmd.Connection = cn
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandText = "miratix_nota_debito_get_id_xml"
         sqlCmd.Parameters.Add("@IdNotaDebito", SqlDbType.Int).Value = IdNotaDebito
 
         Try
-            sq1.Open()
+            cn.Open()
             ' The procedure must return FOR XML output. The reader is advanced once, and the
             ' first element is loaded into the document.
             sqlReaderXml = sqlCmd.ExecuteXmlReader()
             sqlReaderXml.Read()
             xmlDoc.Load(sqlReaderXml)
-            xd = xmlDoc.InnerXml
+            resultado = xmlDoc.InnerXml
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
-            If sq1.State = ConnectionState.Open Then sq1.Close()
+            If cn.State = ConnectionState.Open Then cn.Close()
         End Try
         ' A declaration that names no encoding is prefixed to the loaded XML.
-        Return "<?xml version=""1.0""?>" & xd
+        Return "<?xml version=""1.0""?>" & resultado
     End Function
 
     ''' <summary>
@@ -751,11 +751,11 @@ Public Class NotaDebitoDAO
     ''' </summary>
     Public Function GetByAll(ByVal FechaInicial As Date, ByVal FechaFinal As Date) As DataTable
 
-        Dim sq2 As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
+        Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
         Dim sqlCmd As New SqlCommand
         Dim sqlReader As SqlDataReader = Nothing
         Dim dt As New DataTable
-        sqlCmd.Connection = sq2
+        sqlCmd.Connection = cn
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandText = "miratix_nota_debito_get_all"
         With sqlCmd
@@ -764,13 +764,13 @@ Public Class NotaDebitoDAO
             .Parameters.Add("@FechaFinal", SqlDbType.Date).Value = FechaFinal
         End With
         Try
-            sq2.Open()
+            cn.Open()
             sqlReader = sqlCmd.ExecuteReader
             dt.Load(sqlReader)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
-            If sq2.State = ConnectionState.Open Then sq2.Close()
+            If cn.State = ConnectionState.Open Then cn.Close()
         End Try
         Return dt
     End Function
@@ -1016,10 +1016,10 @@ Public Class NotaDebitoDAO
     ''' </summary>
     Public Function SaveCloudArchivos(ByVal EmisorBe As EmisorBE, ByVal IDComprobante As Integer) As Boolean
         Dim success As Boolean = False
-        Dim FacturaBE As New NotaDebitoBE
-        FacturaBE = GetByID(IDComprobante)
+        Dim BE As New NotaDebitoBE
+        BE = GetByID(IDComprobante)
         'Guardar archivos
-        If ToolsAzure.SaveStorageFiles(EmisorBe.ConexionStorageCloud, "r" & EmisorBe.NumeroRUC, FacturaBE.RutaComprobanteXML) AndAlso ToolsAzure.SaveStorageFiles(EmisorBe.ConexionStorageCloud, "r" & EmisorBe.NumeroRUC, FacturaBE.RutaComprobantePDF) Then
+        If ToolsAzure.SaveStorageFiles(EmisorBe.ConexionStorageCloud, "r" & EmisorBe.NumeroRUC, BE.RutaComprobanteXML) AndAlso ToolsAzure.SaveStorageFiles(EmisorBe.ConexionStorageCloud, "r" & EmisorBe.NumeroRUC, BE.RutaComprobantePDF) Then
             success = True
         End If
         Return success
@@ -1030,38 +1030,38 @@ Public Class NotaDebitoDAO
         ' any protocols that were enabled before.
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ' This writes to the web database, not the one used by the other methods.
-        Dim sq As New SqlConnection(ConexionDAO.GetConexionDBComprobantesWeb())
+        Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantesWeb())
         Dim sqlCmd As New SqlCommand
         Dim success As Boolean = False
         Dim pathFile As String = String.Empty
-        Dim FacturaBE As New NotaDebitoBE
-        FacturaBE = GetByID(IDComprobante)
+        Dim BE As New NotaDebitoBE
+        BE = GetByID(IDComprobante)
         ' The folder prefix matches the "r" plus RUC name used by SaveCloudArchivos; e.g. RUC
         ' "10000000001" and "...\A.pdf" give "/r10000000001/A.pdf".
         pathFile = "/r" & EmisorBE.NumeroRUC & "/"
-        sqlCmd.Connection = sq
+        sqlCmd.Connection = cn
         sqlCmd.CommandType = CommandType.StoredProcedure
         sqlCmd.CommandText = "miratix_comprobante_web_ins"
         With sqlCmd.Parameters
             .Add("@IDComprobanteWeb", SqlDbType.Int).Direction = ParameterDirection.Output
-            .Add("@IDComprobante", SqlDbType.Int).Value = FacturaBE.IdNotaDebito
-            .Add("@Tipo", SqlDbType.Char, 2).Value = FacturaBE.CodTipoDocumentoSunat
+            .Add("@IDComprobante", SqlDbType.Int).Value = BE.IdNotaDebito
+            .Add("@Tipo", SqlDbType.Char, 2).Value = BE.CodTipoDocumentoSunat
             .Add("@NumeroRUC", SqlDbType.VarChar, 15).Value = EmisorBE.NumeroRUC
-            .Add("@NumeroCorrelativo", SqlDbType.VarChar, 20).Value = FacturaBE.NumCorrelativo
-            .Add("@FechaEmision", SqlDbType.VarChar, 10).Value = FacturaBE.FecEmisionNotaDebito
-            .Add("@Importe", SqlDbType.Decimal).Value = FacturaBE.ImporteTotalNotaDebito
-            .Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = pathFile & Path.GetFileName(FacturaBE.RutaComprobantePDF)
-            .Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = pathFile & Path.GetFileName(FacturaBE.RutaComprobanteXML)
+            .Add("@NumeroCorrelativo", SqlDbType.VarChar, 20).Value = BE.NumCorrelativo
+            .Add("@FechaEmision", SqlDbType.VarChar, 10).Value = BE.FecEmisionNotaDebito
+            .Add("@Importe", SqlDbType.Decimal).Value = BE.ImporteTotalNotaDebito
+            .Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = pathFile & Path.GetFileName(BE.RutaComprobantePDF)
+            .Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = pathFile & Path.GetFileName(BE.RutaComprobanteXML)
             ' Uses the server's local time.
             .Add("@FechaRegistro", SqlDbType.DateTime).Value = DateTime.Now
             .Add("@CodLocal", SqlDbType.VarChar, 10).Value = EmisorBE.CodigoLocal
         End With
         Try
-            sq.Open()
+            cn.Open()
             If sqlCmd.ExecuteNonQuery() > 0 Then success = True
         Catch ex As Exception : Throw ex
         Finally
-            If sq.State = ConnectionState.Open Then sq.Close()
+            If cn.State = ConnectionState.Open Then cn.Close()
         End Try
         Return success
     End Function

@@ -16,7 +16,7 @@ Public Class NubefactApi
     Private Const scope As String = "https://api-cpe.sunat.gob.pe"
     Private Const username As String = "YOUR_SOL_USERNAME"
     Private Const password As String = "YOUR_SOL_PASSWORD"
-    Private Const granType As String = "password"
+    Private Const grantType As String = "password"
 
     Dim apiTokenUrl As String = ConexionDAO.GetUrlApiNubefactGRE()
     ''' <summary>
@@ -33,14 +33,14 @@ Public Class NubefactApi
 
             request.AddHeader("Content-Type", "application/x-www-form-urlencoded")
             request.AddHeader("Cookie", "TS019e7fc2=YOUR_COOKIE_VALUE")
-            request.AddParameter("grant_type", granType)
+            request.AddParameter("grant_type", grantType)
             request.AddParameter("scope", scope)
             request.AddParameter("client_id", clientId)
             request.AddParameter("client_secret", clientSecret)
             request.AddParameter("username", username)
-            ' The key is granType's value, so the form field is named "password". Changing
-            ' granType would also rename this field.
-            request.AddParameter(granType, password)
+            ' The key is grantType's value, so the form field is named "password". Changing
+            ' grantType would also rename this field.
+            request.AddParameter(grantType, password)
 
             Dim response As RestResponse = client.Execute(request)
 
@@ -93,11 +93,11 @@ Public Class NubefactApi
 
 
             Dim sunatClient = New RestSharp.RestClient(apiUrl)
-            Dim sunatRequestToken = New RestRequest(String.Format("/v1/contribuyente/gem/comprobantes/{0}", xmlName), Method.POST)
+            Dim sunatRequest = New RestRequest(String.Format("/v1/contribuyente/gem/comprobantes/{0}", xmlName), Method.POST)
 
-            sunatRequestToken.AddHeader("Authorization", String.Format("Bearer {0}", token))
-            sunatRequestToken.AddParameter("application/json", json, ParameterType.RequestBody)
-            Dim response As RestResponse = sunatClient.Execute(sunatRequestToken)
+            sunatRequest.AddHeader("Authorization", String.Format("Bearer {0}", token))
+            sunatRequest.AddParameter("application/json", json, ParameterType.RequestBody)
+            Dim response As RestResponse = sunatClient.Execute(sunatRequest)
             result = response.Content
             GREResult = JsonConvert.DeserializeObject(Of ResultEnvioGRE)(result)
 
@@ -159,16 +159,16 @@ Public Class NubefactApi
     ''' </summary>
     Public Function GetStatusGRE(ByVal idGuiaTransportista As Int32) As StatusGRE
         Dim result = New StatusGRE
-        Dim nc As New GuiaTransportistaBE
-        Dim ncDAO As New GuiaTransportistaDAO
-        nc = ncDAO.GetByID(idGuiaTransportista)
+        Dim guia As New GuiaTransportistaBE
+        Dim guiaDAO As New GuiaTransportistaDAO
+        guia = guiaDAO.GetByID(idGuiaTransportista)
 
         Dim tokenResult = GetToken()
 
         Dim token As String = tokenResult.access_token
         Try
             Dim requestAccess = New HttpClient
-            Dim requestMessage = New HttpRequestMessage(HttpMethod.Get, $"{ConexionDAO.GetUrlApiNubefactGRE()}/v1/contribuyente/gem/comprobantes/envios/{nc.NroTicket}")
+            Dim requestMessage = New HttpRequestMessage(HttpMethod.Get, $"{ConexionDAO.GetUrlApiNubefactGRE()}/v1/contribuyente/gem/comprobantes/envios/{guia.NroTicket}")
 
             requestMessage.Headers.Add("Authorization", $"Bearer {token}")
             ' Blocks on .Result, so this call waits synchronously for the HTTP reply.

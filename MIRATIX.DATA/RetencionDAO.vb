@@ -71,7 +71,7 @@ Public Class RetencionDAO
     ''' </summary>
     Public Function GetById(ByVal IdRetencion As Integer) As RetencionBE
         Dim items As New List(Of RetencionItemBE)
-        Dim binding As New RetencionBE
+        Dim retencionBE As New RetencionBE
         Dim item As RetencionItemBE
         Dim cn As New SqlConnection(ConexionDAO.GetConexionDBComprobantes())
         Dim cm As New SqlCommand
@@ -88,7 +88,7 @@ Public Class RetencionDAO
 
             If dr.HasRows Then
                 While dr.Read()
-                    With binding
+                    With retencionBE
                         .IdRetencion = dr.ReadNullAsEmptyString("IdRetencion")
                         .SerieNumero = dr.ReadNullAsEmptyString("SerieNumero")
                         .FechaEmision = dr.ReadNullAsEmptyDate("FechaEmision")
@@ -163,7 +163,7 @@ Public Class RetencionDAO
                 End While
             End If
             ' Items is an empty list, not Nothing, when there are no item rows.
-            binding.Items = items
+            retencionBE.Items = items
 
         Catch ex As Exception
             ' Only the message is kept. Callers cannot catch SqlException or see the inner
@@ -174,7 +174,7 @@ Public Class RetencionDAO
             If cn.State = ConnectionState.Open Then cn.Close()
         End Try
 
-        Return binding
+        Return retencionBE
 
     End Function
 
@@ -265,8 +265,8 @@ Public Class RetencionDAO
         If Not carpetaBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
             carpetaBase &= Path.DirectorySeparatorChar
         End If
-        Using file = IO.Compression.ZipFile.OpenRead(NombreArchivo)
-            For Each entry In file.Entries
+        Using archive = ZipFile.OpenRead(NombreArchivo)
+            For Each entry In archive.Entries
                 If entry.FullName.EndsWith(".xml", StringComparison.OrdinalIgnoreCase) Then
                     ' Entry paths resolve against the zip's folder. Entries whose full path
                     ' falls outside it are skipped, and existing files are overwritten.
@@ -523,12 +523,12 @@ Public Class RetencionDAO
         Dim cm As New SqlCommand
         Dim resultado As Boolean = False
 
-        Dim carpetModeloSunat As String = String.Empty
+        Dim rutaWeb As String = String.Empty
         Dim retencionBE As New RetencionBE
 
         retencionBE = GetById(idRetencion)
 
-        carpetModeloSunat = "/r" & EmisorBE.NumeroRUC & "/"
+        rutaWeb = "/r" & EmisorBE.NumeroRUC & "/"
 
         cm.Connection = cn
         cm.CommandType = CommandType.StoredProcedure
@@ -542,8 +542,8 @@ Public Class RetencionDAO
             .Add("@NumeroCorrelativo", SqlDbType.VarChar, 20).Value = retencionBE.SerieNumero
             .Add("@FechaEmision", SqlDbType.VarChar, 10).Value = retencionBE.FechaEmision
             .Add("@Importe", SqlDbType.Decimal).Value = retencionBE.TotalRetenidoPEN
-            .Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = carpetModeloSunat & Path.GetFileName(Path.ChangeExtension(retencionBE.XmlNombreArchivo, ".pdf"))
-            .Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = carpetModeloSunat & Path.GetFileName(retencionBE.XmlNombreArchivo)
+            .Add("@RutaArchivoPDF", SqlDbType.VarChar, 500).Value = rutaWeb & Path.GetFileName(Path.ChangeExtension(retencionBE.XmlNombreArchivo, ".pdf"))
+            .Add("@RutaArchivoXML", SqlDbType.VarChar, 500).Value = rutaWeb & Path.GetFileName(retencionBE.XmlNombreArchivo)
             .Add("@FechaRegistro", SqlDbType.DateTime).Value = DateTime.Now
             .Add("@CodLocal", SqlDbType.VarChar, 10).Value = EmisorBE.CodigoLocal
         End With

@@ -296,7 +296,7 @@ Public Class SunatRetentionXmlBuilder
                 Throw New InvalidOperationException("ExchangeRate es obligatorio cuando la moneda del documento relacionado es diferente de PEN.")
             End If
 
-            Dim ex As New XElement(nsCac + "ExchangeRate",
+            Dim exchangeRate As New XElement(nsCac + "ExchangeRate",
                  New XElement(nsCbc + "SourceCurrencyCode", d.ExchangeRate.SourceCurrencyCode),
                  New XElement(nsCbc + "TargetCurrencyCode", NullSafe(d.ExchangeRate.TargetCurrencyCode, "PEN")),
                  New XElement(nsCbc + "CalculationRate", FormatDecimal(d.ExchangeRate.CalculationRate)),
@@ -305,7 +305,7 @@ Public Class SunatRetentionXmlBuilder
             ' The exchange rate goes inside the SUNATRetentionInformation built above, after
             ' SUNATNetTotalPaid, so it is the last child there; renaming that element breaks
             ' this lookup.
-            el.Element(nsSac + "SUNATRetentionInformation").Add(ex)
+            el.Element(nsSac + "SUNATRetentionInformation").Add(exchangeRate)
         End If
 
         Return el
