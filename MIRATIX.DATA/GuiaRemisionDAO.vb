@@ -1201,7 +1201,7 @@ Public Class GuiaRemisionDAO
         Dim CarpetaDestino As String = Path.GetDirectoryName(NombreArchivo)
         ' A bare file name with no folder resolves to the current directory.
         Dim CarpetaBase As String = Path.GetFullPath(If(String.IsNullOrEmpty(CarpetaDestino), ".", CarpetaDestino))
-        ' The trailing separator makes the prefix test at 1111 compare whole folder names. Without
+        ' The trailing separator makes the prefix test below compare whole folder names. Without
         ' it, a base of "C:\sunat" would also accept "C:\sunat2\a.xml".
         If Not CarpetaBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
             CarpetaBase &= Path.DirectorySeparatorChar

@@ -23,9 +23,9 @@ Public Class RetencionDAO
 
     ''' <summary>
     ''' Builds, signs and zips the certificate in that order. Signing works on the file the
-    ''' builder wrote, and the zip reads the file after signing. State 2 is saved before the
-    ''' file path, so a failure in SaveNomFileXML leaves a record in state 2 without a stored
-    ''' path.
+    ''' builder wrote, and the zip reads the file after signing. PendienteEnvio is saved before
+    ''' the file path, so a failure in SaveNomFileXML leaves a record in PendienteEnvio without a
+    ''' stored path.
     ''' </summary>
     Public Sub CreateFileXML21(ByVal IdRetencion As Integer)
 
@@ -53,8 +53,8 @@ Public Class RetencionDAO
         '====== Comprimirlo ==============
         CreateZip(fullNameArchivoXML)
 
-        ' Grabar Estado como Emitido 2.
-        SaveEstadoSunat(IdRetencion, 2, "", Nothing)
+        ' Grabar Estado como PendienteEnvio.
+        SaveEstadoSunat(IdRetencion, eEstadoSunat.PendienteEnvio, "", Nothing)
 
         '====== Guarda Ruta Archivo ==============
         SaveNomFileXML(IdRetencion, fullNameArchivoXML)
@@ -496,9 +496,9 @@ Public Class RetencionDAO
             Loop
         End Using
 
-        ' Response code "0" gives state 3. Any other code, including none found in the file,
-        ' gives 4.
-        Dim idEstadoSunat As String = If(ResponseCode = "0", 3, 4)
+        ' Response code "0" gives Aceptado. Any other code, including none found in the file,
+        ' gives Rechazado.
+        Dim idEstadoSunat As Integer = If(ResponseCode = "0", eEstadoSunat.Aceptado, eEstadoSunat.Rechazado)
         ' Code "0" with description "X" gives "0 - X". The 250-character parameter size cuts
         ' longer text.
         Dim observacion As String = ResponseCode & " - " & descripcion

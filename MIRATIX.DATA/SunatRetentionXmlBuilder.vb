@@ -364,13 +364,13 @@ Public Class SunatRetentionXmlBuilder
 
         If String.IsNullOrWhiteSpace(FullNameFileXML) Then Throw New ArgumentException("FullNameFileXML es obligatorio.", NameOf(FullNameFileXML))
         If retencionBE Is Nothing Then Throw New ArgumentNullException(NameOf(retencionBE))
-        ' 3) Mapear BE → Header del builder
+        ' Mapear BE → Header del builder
         Dim header = MapToHeader(retencionBE)
 
-        ' 6) Generar XDocument
+        ' Generar XDocument
         Dim xdoc As XDocument = BuildXml(header)
 
-        ' 7) Crear carpeta si no existe
+        ' Crear carpeta si no existe
         Dim folder As String = Path.GetDirectoryName(FullNameFileXML)
         ' A bare file name gives an empty folder, and the file is then written to the current
         ' directory.
@@ -378,7 +378,7 @@ Public Class SunatRetentionXmlBuilder
             Directory.CreateDirectory(folder)
         End If
 
-        ' 8) Guardar con declaración e ISO-8859-1
+        ' Guardar con declaración e ISO-8859-1
         Dim settings As New XmlWriterSettings() With {
             .Encoding = Encoding.GetEncoding("ISO-8859-1"),
             .Indent = True,
@@ -393,7 +393,7 @@ Public Class SunatRetentionXmlBuilder
     End Sub
 
     ' =======================================================================
-    ' Mapper interno desde RetencionBE → RetentionHeader (no rompe nada)
+    ' Mapper interno desde RetencionBE → RetentionHeader
     ' =======================================================================
     Private Function MapToHeader(be As RetencionBE) As RetentionHeader
         ' Signature ids are set to the same values as the class defaults, so the URI link
